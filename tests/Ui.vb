@@ -1,0 +1,106 @@
+Option Explicit On
+
+Imports System.Collections.Concurrent
+Imports System.Threading
+
+''' <summary>
+''' Runs the tests' form work on one thread, as the program's own start does, and closes the
+''' message boxes that a test reaches.
+''' </summary>
+Public Class Ui
+    Private Shared ReadOnly mQueue As New BlockingCollection(Of Action)
+    Private Shared mTimer As System.Windows.Forms.Timer
+    Private Shared mblnStarted As Boolean
+
+    ''' <summary>The texts of the message boxes closed since the last Reset.</summary>
+    Public Shared Boxes As New List(Of String)
+    ''' <summary>The button that closes the next message boxes (its caption).</summary>
+    Public Shared szAnswer As String = "OK"
+    ''' <summary>Runs on the form thread every few milliseconds while a test waits there.</summary>
+    Public Shared Tick As Action
+
+    Shared Sub New()
+        Dim t As New Thread(AddressOf Loop_)
+        t.IsBackground = True
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+    End Sub
+
+    Private Shared Sub Loop_()
+        For Each a As Action In mQueue.GetConsumingEnumerable()
+            a()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Runs a on the form thread after the program's start, with fresh defaults and an empty
+    ''' item list, and throws what it threw.
+    ''' </summary>
+    Public Shared Sub Run(ByVal a As Action)
+        Dim ex As Exception = Nothing
+        Using done As New ManualResetEventSlim
+            mQueue.Add(Sub()
+                           Try
+                               If Not mblnStarted Then
+                                   mTimer = New System.Windows.Forms.Timer With {.Interval = 20}
+                                   AddHandler mTimer.Tick, AddressOf OnTick
+                                   mTimer.Start()
+                                   Start.Init()
+                                   mblnStarted = True
+                               End If
+                               Reset()
+                               a()
+                           Catch e As Exception
+                               ex = e
+                           Finally
+                               Tick = Nothing
+                               done.Set()
+                           End Try
+                       End Sub)
+            done.Wait()
+        End Using
+        If Not IsNothing(ex) Then Throw New Exception(ex.ToString())
+    End Sub
+
+    ''' <summary>The defaults of the start, an empty item list and no cancel.</summary>
+    Private Shared Sub Reset()
+        Boxes.Clear()
+        szAnswer = "OK"
+        gblnCancel = False
+        INISettings.glExpType = 0
+        For i As Integer = 0 To UBound(INISettings.gconstExp)
+            INISettings.gconstExp(i).varValue = INISettings.gconstExp(i).varDefault
+        Next
+        For i As Integer = 0 To UBound(INISettings.gvarExp)
+            INISettings.gvarExp(i).szValue = INISettings.gvarExp(i).szDefault
+        Next
+        EventsSettings.OnSet()
+        ItemList.Clear()
+    End Sub
+
+    ''' <summary>Lets the form thread work until blnDone returns True or lMs pass.</summary>
+    Public Shared Function WaitFor(ByVal blnDone As Func(Of Boolean), Optional ByVal lMs As Integer = 10000) As Boolean
+        Dim sw As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+        Do Until blnDone()
+            If sw.ElapsedMilliseconds > lMs Then Return False
+            Application.DoEvents()
+            Thread.Sleep(5)
+        Loop
+        Return True
+    End Function
+
+    Private Shared Sub OnTick(ByVal sender As Object, ByVal e As EventArgs)
+        For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
+            If frm.GetType().Name = "MessageBoxForm" And frm.Visible Then
+                Dim fi = frm.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                Dim btns = CType(frm.GetType().GetField("buttons", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm), Button())
+                Dim btn As Button = btns.FirstOrDefault(Function(b) Not IsNothing(b) AndAlso b.Text.Replace("&", "") = szAnswer)
+                If IsNothing(btn) Then btn = btns.First(Function(b) Not IsNothing(b))
+                Boxes.Add(CStr(fi.GetValue(frm)))
+                btn.PerformClick()
+                Exit Sub
+            End If
+        Next
+        If Not IsNothing(Tick) Then Tick()
+    End Sub
+End Class
