@@ -71,4 +71,12 @@ End Class
 Module DataDirectory
     Public Sub AddDir(ByVal szName As String, ByVal szPath As String)
     End Sub
+
+    ''' <summary>
+    ''' The folder where the stimulus files are written and looked for: the checked entry of the
+    ''' Data Directory menu, or the current directory before one is picked.
+    ''' </summary>
+    Public Function GetDataDir() As String
+        GetDataDir = CurDir()
+    End Function
 End Module

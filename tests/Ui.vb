@@ -1,8 +1,5 @@
 Option Explicit On
 
-Imports System.Collections.Concurrent
-Imports System.Threading
-
 ''' <summary>
 ''' Runs the tests' form work on one thread, as the program's own start does, and closes the
 ''' message boxes that a test reaches.
