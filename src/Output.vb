@@ -67,6 +67,12 @@ Module Output
         WaitHP = gblnCancel
     End Function
 
+    Public Sub Connect()
+    End Sub
+
+    Public Sub Disconnect()
+    End Sub
+
     Public Function Matlab(ByVal szCommand As String) As String
         Matlab = ""
     End Function

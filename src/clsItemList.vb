@@ -141,10 +141,7 @@ Public Class clsItemList
             Dim lOld As Integer = mlIndex
             mlIndex = value
             If lOld < mszRows.Count Then ShowRow(lOld)
-            If value >= 0 And value < mszRows.Count Then
-                ShowRow(value)
-                If Not IsNothing(mView) AndAlso mView.IsHandleCreated Then mView.EnsureVisible(value)
-            End If
+            If value >= 0 And value < mszRows.Count Then ShowRow(value)
         End Set
     End Property
 

@@ -43,6 +43,7 @@ Public Class Ui
                                    AddHandler mTimer.Tick, AddressOf OnTick
                                    mTimer.Start()
                                    Start.Init()
+                                   My.MyProject.Forms.frmMain.Show()
                                    mblnStarted = True
                                End If
                                Reset()
