@@ -77,8 +77,6 @@ Public Class SettingsFormTests
                    frm.btnOK.PerformClick()
                    Assert.Equal(2, INISettings.glExpType)
                    Assert.Equal(New Object() {"100", "200"}, gITD)
-                   ' the flags of the start again for the other tests
-                   EventsSettings.OnExpTypeChange(0)
                End Sub)
     End Sub
 End Class

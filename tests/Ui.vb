@@ -60,7 +60,7 @@ Public Class Ui
         If Not IsNothing(ex) Then Throw New Exception(ex.ToString())
     End Sub
 
-    ''' <summary>The defaults of the start, an empty item list and no cancel.</summary>
+    ''' <summary>The defaults and flags of the start, an empty item list and no cancel.</summary>
     Private Shared Sub Reset()
         Boxes.Clear()
         szAnswer = "OK"
@@ -72,6 +72,7 @@ Public Class Ui
         For i As Integer = 0 To UBound(INISettings.gvarExp)
             INISettings.gvarExp(i).szValue = INISettings.gvarExp(i).szDefault
         Next
+        EventsSettings.OnExpTypeChange(0)
         EventsSettings.OnSet()
         ItemList.Clear()
     End Sub
