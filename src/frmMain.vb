@@ -66,7 +66,7 @@ Public Class frmMain
         mnuSettings.DropDownItems.Add(mnuExpSettings)
         AddHandler mnuExpSettings.Click, Sub() RunCommand(AddressOf ExpSettings)
         mnuOutput.DropDownItems.AddRange(New ToolStripItem() {mnuConnect, mnuDisconnect})
-        AddHandler mnuConnect.Click, Sub() RunCommand(Sub() Output.Connect())
+        AddHandler mnuConnect.Click, Sub() RunCommand(AddressOf Connect)
         AddHandler mnuDisconnect.Click, Sub() RunCommand(Sub() Output.Disconnect())
         mMenu.Items.AddRange(New ToolStripItem() {mnuExperiment, mnuSettings, mnuOutput, mnuResults, mnuDataDir})
 
@@ -157,6 +157,11 @@ Public Class frmMain
         FWintern.ItemList.ItemIndex = lRow
         szErr = ExpSuite.Events.OnStartExperiment(lRow)
         If Len(szErr) Then MsgBox(szErr, MsgBoxStyle.Exclamation, "Start Experiment")
+    End Sub
+
+    Private Sub Connect()
+        Dim szErr As String = Output.Connect()
+        If Len(szErr) Then MsgBox(szErr, MsgBoxStyle.Critical, "Connect")
     End Sub
 
     ''' <summary>

@@ -129,8 +129,7 @@ Public Class ExpFormTests
                        gfreqParL(i).sTHR = 0 : gfreqParL(i).sMCL = 1000
                        gfreqParR(i).sTHR = 0 : gfreqParR(i).sMCL = 1000
                    Next
-                   ' the output's time base until the output sets it (issue #6)
-                   If gstLeft.sTimeBase = 0 Then gstLeft.sTimeBase = 1 : gstRight.sTimeBase = 1
+                   Output.Connect()
                    gPulseRem = New Object() {"0"}
                    gDecRule = New Object() {"0"}
                    gAmpL = New Object() {"500"}

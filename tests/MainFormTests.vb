@@ -44,6 +44,56 @@ Public Class MainFormTests
                End Sub)
     End Sub
 
+    <Fact> Public Sub StartExperimentOfTypeTwoFinishesBothItems()
+        Ui.Run(Sub()
+                   INISettings.glExpType = 2
+                   gPulseRem = New Object() {"0"}
+                   gITD = New Object() {"100"}
+                   Main.mnuCreateItemList.PerformClick()
+                   Main.mnuConnect.PerformClick()
+                   ExpSuite.Events.OnExpShow(2, Main.GetExpRect())
+                   Dim f As frmExp = My.MyProject.Forms.frmExp
+                   Dim btns As List(Of Button) = Buttons(f)
+                   Dim blnBusy As Boolean
+                   Ui.Tick = Sub()
+                                 blnBusy = Not Main.mnuStartExperiment.Enabled And Main.mnuCancel.Enabled
+                                 Dim btn As Button = btns.FirstOrDefault(Function(b) b.Enabled And (b.Text = "Start" Or b.Text = "Links"))
+                                 If Not IsNothing(btn) Then btn.PerformClick()
+                             End Sub
+                   Main.mnuStartExperiment.PerformClick()
+                   Assert.True(blnBusy)
+                   Assert.True(Main.mnuStartExperiment.Enabled)
+                   Assert.Empty(Ui.Boxes)
+                   ' "Links" is wrong when the ITD was in the left channel, right otherwise
+                   Assert.Equal("0", ItemList.Item(0, "CORRECT"))
+                   Assert.Equal("1", ItemList.Item(1, "CORRECT"))
+                   Assert.Equal(clsItemList.Status.FinishedOK, ItemList.ItemStatus(0))
+                   Assert.Equal(clsItemList.Status.FinishedOK, ItemList.ItemStatus(1))
+                   ExpSuite.Events.OnExpShow(0, Main.GetExpRect())
+               End Sub)
+    End Sub
+
+    Private Shared Function Buttons(ByVal ctl As Control) As List(Of Button)
+        Buttons = ctl.Controls.OfType(Of Button).ToList()
+        For Each c As Control In ctl.Controls
+            Buttons.AddRange(Buttons(c))
+        Next
+    End Function
+
+    <Fact> Public Sub CancelStopsStimulateAll()
+        Ui.Run(Sub()
+                   INISettings.glExpType = 2
+                   gITD = New Object() {"100"}
+                   Main.mnuCreateItemList.PerformClick()
+                   Main.mnuConnect.PerformClick()
+                   Ui.Tick = Sub() If ItemList.ItemIndex >= 1 Then Main.mnuCancel.PerformClick()
+                   Main.mnuStimulateAll.PerformClick()
+                   Assert.InRange(ItemList.ItemIndex, 1, 8)
+                   Assert.True(gblnCancel)
+                   Assert.Empty(Ui.Boxes)
+               End Sub)
+    End Sub
+
     <Fact> Public Sub ResultsEntryOpensItsTable()
         Ui.Run(Sub()
                    ItemList.ItemCount = 2

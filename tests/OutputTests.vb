@@ -6,24 +6,11 @@ Option Explicit On
 ''' </summary>
 Public Class OutputTests
 
-    ''' <summary>
-    ''' Runs a in a fresh temp folder, the data directory, connected when blnConnect; disconnects
-    ''' and goes back after.
-    ''' </summary>
+    ''' <summary>Runs a in a fresh data directory, connected when blnConnect.</summary>
     Private Shared Sub InDataDir(ByVal a As Action, Optional ByVal blnConnect As Boolean = True)
         Ui.Run(Sub()
-                   Dim szOld As String = CurDir()
-                   Dim szDir As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
-                   IO.Directory.CreateDirectory(szDir)
-                   ChDir(szDir)
-                   Try
-                       If blnConnect Then Assert.Equal("", Output.Connect())
-                       a()
-                   Finally
-                       Output.Disconnect()
-                       ChDir(szOld)
-                       IO.Directory.Delete(szDir, True)
-                   End Try
+                   If blnConnect Then Assert.Equal("", Output.Connect())
+                   a()
                End Sub)
     End Sub
 

@@ -24,17 +24,21 @@ Public Class Ui
     End Sub
 
     Private Shared Sub Loop_()
+        ' an exception in an event handler fails the test instead of opening a dialog
+        Application.SetUnhandledExceptionMode(UnhandledExceptionMode.ThrowException)
         For Each a As Action In mQueue.GetConsumingEnumerable()
             a()
         Next
     End Sub
 
     ''' <summary>
-    ''' Runs a on the form thread after the program's start, with fresh defaults and an empty
-    ''' item list, and throws what it threw.
+    ''' Runs a on the form thread after the program's start, with fresh defaults, an empty item
+    ''' list and a fresh temp folder as the data directory; disconnects after and throws what a
+    ''' threw.
     ''' </summary>
     Public Shared Sub Run(ByVal a As Action)
         Dim ex As Exception = Nothing
+        Dim szDir As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
         Using done As New ManualResetEventSlim
             mQueue.Add(Sub()
                            Try
@@ -47,15 +51,20 @@ Public Class Ui
                                    mblnStarted = True
                                End If
                                Reset()
+                               IO.Directory.CreateDirectory(szDir)
+                               ChDir(szDir)
                                a()
                            Catch e As Exception
                                ex = e
                            Finally
                                Tick = Nothing
+                               If gblnOutputStable Then Output.Disconnect()
+                               ChDir(IO.Path.GetTempPath())
+                               If IO.Directory.Exists(szDir) Then IO.Directory.Delete(szDir, True)
                                done.Set()
                            End Try
                        End Sub)
-            done.Wait()
+            If Not done.Wait(120000) Then Throw New TimeoutException("The form thread did not finish the test.")
         End Using
         If Not IsNothing(ex) Then Throw New Exception(ex.ToString())
     End Sub
@@ -73,6 +82,8 @@ Public Class Ui
             INISettings.gvarExp(i).szValue = INISettings.gvarExp(i).szDefault
         Next
         EventsSettings.OnExpTypeChange(0)
+        ReDim gfreqParL(11)
+        ReDim gfreqParR(11)
         EventsSettings.OnSet()
         ItemList.Clear()
     End Sub
