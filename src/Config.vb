@@ -340,6 +340,12 @@ Friend Class clsLoudSca
                     ' spec in 14. Other fit types have the spec in 22.
                     With LoudData(0, i - 1)
                         .lEl = CInt(sResult(i, 1))
+                        ' Every binaural row must name an electrode for both ears.
+                        If .lEl = 0 Then
+                            frmMain.SetStatus("Invalid Data file")
+                            Load = "CSV file has not the right format for file format no. " & CInt(PMMode)
+                            Exit Function
+                        End If
                         .lFittype = CInt(sResult(i, 3))
                         .sA = Val(sResult(i, 4))
                         .sB = Val(sResult(i, 5))
@@ -358,15 +364,14 @@ Friend Class clsLoudSca
                         If IsNothing(.szPulseTrainSpec) Then
                             .szPulseTrainSpec = ""
                         End If
-                        ' Every binaural row must name an electrode for both ears.
+                    End With
+                    With LoudData(1, i - 1)
+                        .lEl = CInt(sResult(i, 2))
                         If .lEl = 0 Then
                             frmMain.SetStatus("Invalid Data file")
                             Load = "CSV file has not the right format for file format no. " & CInt(PMMode)
                             Exit Function
                         End If
-                    End With
-                    With LoudData(1, i - 1)
-                        .lEl = CInt(sResult(i, 2))
                         .lFittype = CInt(sResult(i, 3))
                         .sA = Val(sResult(i, 7))
                         .sB = Val(sResult(i, 8))
@@ -384,11 +389,6 @@ Friend Class clsLoudSca
                         End If
                         If IsNothing(.szPulseTrainSpec) Then _
                         .szPulseTrainSpec = ""
-                        If .lEl = 0 Then
-                            frmMain.SetStatus("Invalid Data file")
-                            Load = "CSV file has not the right format for file format no. " & CInt(PMMode)
-                            Exit Function
-                        End If
                     End With
                 Next i
         End Select

@@ -157,9 +157,8 @@ Module Result
 
                     lFound = 0
                     If lNI > 0 Then
-                        For lIdx = 0 To UBound(sIdxList)
-                            ' check only if item was finished successfully and if Std/Thr Fields are filled in with a valid value!
-                            If ItList.ItemStatus(lIdx) = clsItemList.Status.FinishedOK And ItList.Item(lIdx, "THR") <> "" Then
+                        ' only the lNI groups filled so far; each holds finished items with a THR
+                        For lIdx = 0 To lNI - 1
                                 With sIdxList(lIdx)
 
                                     If _
@@ -169,7 +168,6 @@ Module Result
                                         lFound = 1
                                     End If
                                 End With
-                            End If
                             ' Exit For keeps lIdx on the matching entry. The Else branch below
                             ' relies on that to append to the right group.
                             If lFound Then Exit For

@@ -143,7 +143,6 @@ Public Class OutputTests
                       ItemList.Item(1, "AMPS") = "[100 120] [105 125] [100 120] [95 115]"
                       ItemList.Item(1, "RESPONSES") = "1 0 0 1"
                       ItemList.Item(1, "TURNAROUNDS") = "[105 125] [95 115]"
-                      Dim h As IntPtr = My.MyProject.Forms.frmMain.lvItems.Handle
                       My.MyProject.Forms.frmMain.lvItems.Items(1).Selected = True
                       Result.Execute(1)
                       INISettings.glExpType = 1

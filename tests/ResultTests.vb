@@ -5,7 +5,6 @@ Option Explicit On
 ''' (issue #7).
 ''' </summary>
 Public Class ResultTests
-    Private Shared ReadOnly Dir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
     Private Shared lFile As Integer
 
     ''' <summary>Fills the item list: szCols and each row are ","-separated.</summary>
@@ -37,8 +36,6 @@ Public Class ResultTests
     End Function
 
     Private Shared Sub SelectAll()
-        ' Mono keeps a selection only in a list view with a handle
-        Dim h As IntPtr = My.MyProject.Forms.frmMain.lvItems.Handle
         For Each lvi As ListViewItem In My.MyProject.Forms.frmMain.lvItems.Items
             lvi.Selected = True
         Next
@@ -59,7 +56,7 @@ Public Class ResultTests
             gfreqParR(i).sTHR = 10 : gfreqParR(i).sMCL = 90
         Next
         lFile += 1
-        Csv = IO.Path.Combine(Dir, "m" & lFile & ".csv")
+        Csv = IO.Path.Combine(CurDir(), "m" & lFile & ".csv")
         IO.File.WriteAllLines(Csv, szLines)
     End Function
 
@@ -120,8 +117,9 @@ Public Class ResultTests
 
     <Fact> Public Sub ResultsTableDA()
         Ui.Run(Sub()
-                   Items("PULSE REMOVAL,AMP L,AMP R,LOUDNESS,THR", "5,100,110,50,200", "5,100,110,50,400", "2,100,110,50,300", "2,100,110,50,")
-                   For i As Integer = 0 To 3
+                   Items("PULSE REMOVAL,AMP L,AMP R,LOUDNESS,THR", "2,100,110,50,", "5,100,110,50,200", "5,100,110,50,400", "2,100,110,50,300")
+                   ' an unfinished first row does not split the group of rows 2 and 3
+                   For i As Integer = 1 To 3
                        ItemList.ItemStatus(i) = clsItemList.Status.FinishedOK
                    Next
                    Run(1, 0)
@@ -148,11 +146,8 @@ Public Class ResultTests
                    Items("PULSE REMOVAL,ITD,AMP L,AMP R,CORRECT", "5,100,10,20,1", "5,100,10,20,0", "5,200,10,20,1", "5,200,10,20,")
                    Run(2, 0)
                    Dim f As frmResult = Application.OpenForms.OfType(Of frmResult)().Last()
-                   Dim szOld As String = CurDir()
-                   ChDir(Dir)
                    Dim szFile As String = f.GetFileName()
-                   ChDir(szOld)
-                   Assert.Equal(IO.Path.Combine(Dir, "result_correct.csv"), szFile)
+                   Assert.Equal(IO.Path.Combine(CurDir(), "result_correct.csv"), szFile)
                    Assert.Equal("", f.SaveCSV(szFile))
                    Assert.Equal(New String() {"Index,Pulse Removal,ITD,AMPS,Loudness,# of Items,# of Correct,% Correct", _
                        "1,5,100,[10 20],0,2,1,50", "2,5,200,[10 20],0,1,1,100"}, IO.File.ReadAllLines(szFile))
@@ -180,7 +175,7 @@ Public Class ResultTests
                    ' open: only activated
                    Run(2, 2)
                    Assert.Equal(2, f.ChListBoxPulseRem.Items.Count)
-                   f.LoadFile(IO.Path.Combine(Dir, "none.csv"))
+                   f.LoadFile(IO.Path.Combine(CurDir(), "none.csv"))
                    f.LoadFile(szBin)
                    Assert.Equal("45", ItemList.Item(0, "AMP L"))
                    Assert.Equal("80", ItemList.Item(0, "AMP R"))
@@ -221,6 +216,7 @@ Public Class ResultTests
                    Dim szLeft As String = Csv(Head(14), Line(14, "", "1", "1", "0", "0"))
                    Assert.Equal(szErr & "1", New clsLoudSca(1).Load(szLeft))
                    Assert.Equal(szErr & "2", New clsLoudSca(2).Load(szLeft))
+                   Assert.Equal(szErr & "3", New clsLoudSca(3).Load(Csv(Head(15), Line(15, "", "1", "1", "0", "2"))))
                End Sub)
     End Sub
 
