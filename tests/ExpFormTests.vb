@@ -14,7 +14,7 @@ Public Class ExpFormTests
     End Function
 
     ''' <summary>The button of the form with that caption.</summary>
-    Private Shared Function Btn(ByVal ctl As Control, ByVal szText As String) As Button
+    Friend Shared Function Btn(ByVal ctl As Control, ByVal szText As String) As Button
         If TypeOf ctl Is Button AndAlso ctl.Text = szText Then Return ctl
         For Each c As Control In ctl.Controls
             Btn = Btn(c, szText)

@@ -53,12 +53,16 @@ Public Class MainFormTests
                    Main.mnuConnect.PerformClick()
                    ExpSuite.Events.OnExpShow(2, Main.GetExpRect())
                    Dim f As frmExp = My.MyProject.Forms.frmExp
-                   Dim btns As List(Of Button) = Buttons(f)
+                   Dim btnStart As Button = ExpFormTests.Btn(f, "Start")
+                   Dim btnLeft As Button = ExpFormTests.Btn(f, "Links")
                    Dim blnBusy As Boolean
                    Ui.Tick = Sub()
                                  blnBusy = Not Main.mnuStartExperiment.Enabled And Main.mnuCancel.Enabled
-                                 Dim btn As Button = btns.FirstOrDefault(Function(b) b.Enabled And (b.Text = "Start" Or b.Text = "Links"))
-                                 If Not IsNothing(btn) Then btn.PerformClick()
+                                 If btnStart.Enabled Then
+                                     btnStart.PerformClick()
+                                 ElseIf btnLeft.Enabled Then
+                                     btnLeft.PerformClick()
+                                 End If
                              End Sub
                    Main.mnuStartExperiment.PerformClick()
                    Assert.True(blnBusy)
@@ -72,13 +76,6 @@ Public Class MainFormTests
                    ExpSuite.Events.OnExpShow(0, Main.GetExpRect())
                End Sub)
     End Sub
-
-    Private Shared Function Buttons(ByVal ctl As Control) As List(Of Button)
-        Buttons = ctl.Controls.OfType(Of Button).ToList()
-        For Each c As Control In ctl.Controls
-            Buttons.AddRange(Buttons(c))
-        Next
-    End Function
 
     <Fact> Public Sub CancelStopsStimulateAll()
         Ui.Run(Sub()

@@ -88,17 +88,6 @@ Public Class Ui
         ItemList.Clear()
     End Sub
 
-    ''' <summary>Lets the form thread work until blnDone returns True or lMs pass.</summary>
-    Public Shared Function WaitFor(ByVal blnDone As Func(Of Boolean), Optional ByVal lMs As Integer = 10000) As Boolean
-        Dim sw As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
-        Do Until blnDone()
-            If sw.ElapsedMilliseconds > lMs Then Return False
-            Application.DoEvents()
-            Thread.Sleep(5)
-        Loop
-        Return True
-    End Function
-
     Private Shared Sub OnTick(ByVal sender As Object, ByVal e As EventArgs)
         For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
             If frm.GetType().Name = "MessageBoxForm" And frm.Visible Then
