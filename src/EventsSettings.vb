@@ -51,6 +51,7 @@ Module EventsSettings
     ' OnExpTypeChange()
     '  Is triggered when another experiment type is chosen in the settings form.
     '  Disables the constants and variables that the type does not use and enables the others.
+    '  Constants 0 and 1 are used by every type: their flags are left to OnConnect and OnDisconnect.
     ' Input:
     '   lType   The 0-based experiment type index.
     Public Sub OnExpTypeChange(ByVal lType As Integer)
@@ -74,7 +75,7 @@ Module EventsSettings
                 lVars = New Integer() {0, 1, 2, 3, 5}
         End Select
 
-        For i = 0 To UBound(INISettings.gconstExp)
+        For i = 2 To UBound(INISettings.gconstExp)
             If Array.IndexOf(lConsts, i) >= 0 Then
                 INISettings.gconstExp(i).Flags = INISettings.gconstExp(i).Flags And Not FWintern.VariableFlags.vfDisabled
             Else

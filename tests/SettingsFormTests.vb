@@ -19,13 +19,24 @@ Public Class SettingsFormTests
                    Assert.False(frm.dgvConst.Rows(10).ReadOnly)
                    Assert.True(frm.dgvConst.Rows(11).ReadOnly)
                    Assert.Equal(Color.Gray, frm.dgvConst.Rows(11).DefaultCellStyle.ForeColor)
-                   ' a connect while the form is open greys the stimulus duration at once
-                   Events.OnConnect()
-                   Assert.True(frm.dgvConst.Rows(0).ReadOnly)
-                   gblnConnectLeft = False
-                   gblnConnectRight = False
                    frm.btnCancel.PerformClick()
                    Assert.False(gblnSettingsForm)
+               End Sub)
+    End Sub
+
+    <Fact> Public Sub ConnectLocksTheStimulusDurationInTheDialog()
+        Ui.Run(Sub()
+                   Dim Main As frmMain = My.MyProject.Forms.frmMain
+                   Main.mnuConnect.PerformClick()
+                   Dim frm As frmSettings = Open(0)
+                   Assert.True(frm.dgvConst.Rows(0).ReadOnly)
+                   frm.cboType.SelectedIndex = 2
+                   Assert.True(frm.dgvConst.Rows(0).ReadOnly)
+                   frm.btnCancel.PerformClick()
+                   Main.mnuDisconnect.PerformClick()
+                   frm = Open(0)
+                   Assert.False(frm.dgvConst.Rows(0).ReadOnly)
+                   frm.btnCancel.PerformClick()
                End Sub)
     End Sub
 
