@@ -15,11 +15,19 @@ Module Start
     ''' Everything the start does before the main window runs.
     ''' </summary>
     Public Sub Init()
-        Dim i As Integer
-
         FWintern.ItemList = New clsItemList
         FWintern.ItemList.View = frmMain.lvItems
         Events.OnLoad()
+        SetDefaults()
+        Events.OnExpShow(INISettings.glExpType, frmMain.GetExpRect())
+    End Sub
+
+    ''' <summary>
+    ''' The constants and variables get their defaults, and OnSet copies them into the globals.
+    ''' </summary>
+    Public Sub SetDefaults()
+        Dim i As Integer
+
         For i = 0 To UBound(INISettings.gconstExp)
             INISettings.gconstExp(i).varValue = INISettings.gconstExp(i).varDefault
         Next
@@ -27,7 +35,6 @@ Module Start
             INISettings.gvarExp(i).szValue = INISettings.gvarExp(i).szDefault
         Next
         EventsSettings.OnSet()
-        Events.OnExpShow(INISettings.glExpType, frmMain.GetExpRect())
     End Sub
 
 End Module

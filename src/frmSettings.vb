@@ -161,12 +161,11 @@ Public Class frmSettings
         mblnOK = False
         mOnLoad()
 
-        UpdateConstants()
         dgvVar.Rows.Clear()
         For Each v As INISettings.ExpVariable In INISettings.gvarExp
             dgvVar.Rows.Add(v.szName, v.szValue, v.szUnit)
         Next
-        ShowFlags()
+        UpdateConstants()
 
         Dim varSig() As Object = {glPreStimBreak, glPreStimVisu, glInterStimBreak, glPostStimVisu, glOffsetL, glOffsetR, gsFadeIn, gsFadeOut}
         dgvSig.Rows.Clear()

@@ -75,16 +75,10 @@ Public Class Ui
         szAnswer = "OK"
         gblnCancel = False
         INISettings.glExpType = 0
-        For i As Integer = 0 To UBound(INISettings.gconstExp)
-            INISettings.gconstExp(i).varValue = INISettings.gconstExp(i).varDefault
-        Next
-        For i As Integer = 0 To UBound(INISettings.gvarExp)
-            INISettings.gvarExp(i).szValue = INISettings.gvarExp(i).szDefault
-        Next
         EventsSettings.OnExpTypeChange(0)
         ReDim gfreqParL(11)
         ReDim gfreqParR(11)
-        EventsSettings.OnSet()
+        Start.SetDefaults()
         ItemList.Clear()
     End Sub
 
