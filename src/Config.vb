@@ -133,6 +133,12 @@ Friend Class clsLoudSca
             Load = "Load :" & szTMP
             Exit Function
         End If
+        ' A file needs a data row and the column of the fit type, which the checks below read.
+        If UBound(sResult, 1) < 1 Or UBound(sResult, 2) < 3 Then
+            frmMain.SetStatus("Invalid Data file")
+            Load = "CSV file has not the right format for file format no. " & CInt(PMMode)
+            Exit Function
+        End If
         Select Case PMMode
             Case PossibleMode.monL, PossibleMode.monR, PossibleMode.monLR
                 ' A "Fit Type" header in column 3 marks the newer layout. Without it the file uses
@@ -613,9 +619,9 @@ E_Handle: CheckLoudness = False
     Optional ByRef sL0 As Double = Double.NaN, _
     Optional ByRef sITHR As Double = Double.NaN, _
     Optional ByRef sLTHR As Double = Double.NaN) As String
-        ' Stores one fit for ear lCh and returns "" or a message. It writes only electrode, fit
-        ' type, A, B, L0, ITHR, LTHR and spec. The slot's sMCL and sTHR keep their previous
-        ' values, and lNrL and lNrR are not changed.
+        ' Stores one fit for ear lCh after the ear's valid entries and returns "" or a message.
+        ' MCL and THR come from the electrode's parameters, as in Load, and the ear's count
+        ' takes the new entry, so that FindFitPar finds it.
         Dim i As Integer, j As Integer, szErr As String
         Dim lElv As Integer, lFittypev As Integer
         Dim sAv As Double, sBv As Double, sL0v As Double
@@ -633,14 +639,14 @@ E_Handle: CheckLoudness = False
         End If
         i = LoudData.GetUpperBound(1)
         j = 0
-        For iPulseTrainSpec = i To 0 Step -1
-            szErr = FindFitPar(lElv, lFittypev, lCh, szPulseTrainSpec, sAv, sBv, sL0v, sITHRv, sLTHRv, iPulseTrainSpec)
+        For iPulseTrainSpec = IIf(lCh = 0, lNrL, lNrR) - 1 To 0 Step -1
+            lElv = LoudData(lCh, iPulseTrainSpec).lEl
             If lElv <> 0 Then
                 j = iPulseTrainSpec + 1
                 Exit For
             End If
         Next
-        If j > i Then ReDim Preserve LoudData(lCh, j)
+        If j > i Then ReDim Preserve LoudData(1, j)
         LoudData(lCh, j).lEl = lEl
         LoudData(lCh, j).lFittype = lFittype
         LoudData(lCh, j).sA = sA
@@ -649,6 +655,15 @@ E_Handle: CheckLoudness = False
         LoudData(lCh, j).sITHR = sITHR
         LoudData(lCh, j).sLTHR = sLTHR
         LoudData(lCh, j).szPulseTrainSpec = szPulseTrainSpec
+        If lCh = 0 Then
+            lNrL = j + 1
+            LoudData(0, j).sMCL = gfreqParL(lEl - 1).sMCL
+            LoudData(0, j).sTHR = gfreqParL(lEl - 1).sTHR
+        Else
+            lNrR = j + 1
+            LoudData(1, j).sMCL = gfreqParR(lEl - 1).sMCL
+            LoudData(1, j).sTHR = gfreqParR(lEl - 1).sTHR
+        End If
         SetFitPar = ""
         Exit Function
 E_Handle: SetFitPar = "SetFitPar: " & szErr
@@ -696,8 +711,8 @@ E_Handle: SetFitParBin = "SetFitParBin: " & szErr
         ' type 2; for other types the caller's values are left unchanged.
         Select Case PMMode
             Case PossibleMode.monL
-                ' If this ear has no entries, the loop body never runs. No error is returned and
-                ' lParNr ends at 0.
+                ' An ear without entries has no fit to find.
+                If lNrL = 0 Then GoTo E_Handle
                 For lParNr = 0 To lNrL - 1
                     If LoudData(0, lParNr).lEl = lEl And _
                     LoudData(0, lParNr).szPulseTrainSpec = szPulseTrainSpec Then
@@ -720,6 +735,7 @@ E_Handle: SetFitParBin = "SetFitParBin: " & szErr
                 ' reaches the caller's variable.
                 lCh = 0
             Case PossibleMode.monR
+                If lNrR = 0 Then GoTo E_Handle
                 For lParNr = 0 To lNrR - 1
                     If LoudData(1, lParNr).lEl = lEl And _
                     LoudData(1, lParNr).szPulseTrainSpec = szPulseTrainSpec Then
@@ -746,6 +762,7 @@ E_Handle: SetFitParBin = "SetFitParBin: " & szErr
                     Exit Function
                 End If
                 If lCh = 0 Then
+                    If lNrL = 0 Then GoTo E_Handle
                     For lParNr = 0 To lNrL - 1
                         If LoudData(0, lParNr).lEl = lEl And _
                         LoudData(0, lParNr).szPulseTrainSpec = szPulseTrainSpec Then
@@ -765,6 +782,7 @@ E_Handle: SetFitParBin = "SetFitParBin: " & szErr
                     Next
                 End If
                 If lCh = 1 Then
+                    If lNrR = 0 Then GoTo E_Handle
                     For lParNr = 0 To lNrR - 1
                         If LoudData(1, lParNr).lEl = lEl And _
                         LoudData(1, lParNr).szPulseTrainSpec = szPulseTrainSpec Then

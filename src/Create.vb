@@ -172,10 +172,11 @@ canceled:
 							szTemp = Amps(0)
 							If UBound(Amps) > 0 Then
 								For i = 1 To UBound(Amps)
-									szTemp = szTemp & " " & Amps(i)
+									szTemp = szTemp & "] [" & Amps(i)
 								Next i
 							End If
-							.Item(lRow, "AMPS") = szTemp
+							' the last kept piece lost its closing bracket to the cut
+							.Item(lRow, "AMPS") = szTemp & "]"
 						End If
 						Dim Amp As String() = Split(Amps(UBound(Amps)), " ")
 						sAmp(0) = Val(Amp(0).Replace("[", ""))

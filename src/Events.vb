@@ -1257,7 +1257,7 @@ Finish:
                         If lturnarounds = CLng(0) Then
 
                             ' After a full run this value is used only in the status text below.
-                            lturnarounds = 2
+                            lturnarounds = gUp
 
                             ' At least gUp + 1 responses are needed, so a run that starts at the
                             ' very first trial never counts as a turnaround.
@@ -1283,14 +1283,16 @@ Finish:
                                     If UBound(strAmps) > UBound(strturnarnd) Then
 
                                         ReDim Preserve strAmps(UBound(strturnarnd))
+                                        ' the last kept entry lost its "]" to the split
+                                        strAmps(UBound(strAmps)) = strAmps(UBound(strAmps)) & "]"
 
                                         szError = strAmps(0)
 
                                         If UBound(strAmps) > 0 Then
                                             For i = 1 To UBound(strAmps)
-                                                ' The kept entries are joined again with single
-                                                ' spaces before being written back to AMPS.
-                                                szError = szError & " " & strAmps(i)
+                                                ' The kept entries are joined again with the "] "
+                                                ' of the split before being written back to AMPS.
+                                                szError = szError & "] " & strAmps(i)
                                             Next i
                                         End If
                                         ITEMLST.Item(ITEMLST.ItemIndex, "AMPS") = szError
@@ -1398,12 +1400,13 @@ Finish:
                                 If UBound(strAmps) > UBound(strturnarnd) Then
 
                                     ReDim Preserve strAmps(UBound(strturnarnd))
+                                    strAmps(UBound(strAmps)) = strAmps(UBound(strAmps)) & "]"
 
                                     szError = strAmps(0)
 
                                     If UBound(strAmps) > 0 Then
                                         For i = 1 To UBound(strAmps)
-                                            szError = szError & " " & strAmps(i)
+                                            szError = szError & "] " & strAmps(i)
                                         Next i
                                     End If
 

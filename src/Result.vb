@@ -831,7 +831,7 @@ ErrExit:
             End If
 
             If Len(ItList.Item(i, "TURNAROUNDS")) = 0 Then
-                szNotCalculated = szNotCalculated & vbCrLf & "Index # " & TStr(i)
+                szNotCalculated = szNotCalculated & vbCrLf & "Index # " & TStr(i + 1)
             Else
                 Select Case INISettings.glExpType
 
@@ -1095,7 +1095,7 @@ Cancel:
             Item.sPulseRem = Val(ItList.Item(i, "PULSE REMOVAL"))
             ' set current difference of stimuli, decision rule, pulse removal
             ' calculate everything in seperate sets, e.g. all decision rule 1, all pulse rem 1, all dec rules 2...
-            If IsNumeric(ItList.Item(i, "DEC. RULE")) Then Item.lDecRule = CInt(Val(ItList.Item(i, "DEC. RULE")))
+            Item.lDecRule = CInt(Val(ItList.Item(i, "DEC. RULE")))
 
             'search for valid sTHR
             Thr = Split(ItList.Item(i, "THR"), " ")

@@ -148,6 +148,12 @@ Public Class ExpFormTests
                    Assert.Matches("^\[\S+ \S+\]$", ItemList.Item(0, "THR"))
                    Assert.Matches("^\[\S+ \S+\]$", ItemList.Item(0, "STD"))
                    Assert.Contains("#TAs for calc: 2", ItemList.Item(0, "DESCRIPTION"))
+                   ' presented again before its answer is recorded: the unanswered entry is replaced
+                   Dim szAmps As String = ItemList.Item(0, "AMPS")
+                   ItemList.Item(0, "AMPS") = szAmps & " [1 2]"
+                   Dim szL As String = "", szR As String = "", szRefL As String = "", szRefR As String = ""
+                   Create.CreateStimSequence(0, szL, szR, szRefL, szRefR)
+                   Assert.Matches("^" & Text.RegularExpressions.Regex.Escape(szAmps) & " \[\S+ \S+\]$", ItemList.Item(0, "AMPS"))
                End Sub)
     End Sub
 End Class

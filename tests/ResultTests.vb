@@ -91,7 +91,7 @@ Public Class ResultTests
                    Assert.Equal(" #TAs for calc: 2", ItemList.Item(0, "DESCRIPTION"))
                    Assert.Equal(2, Ui.Boxes.Count)
                    Assert.Contains("item index 1 will", Ui.Boxes(0))
-                   Assert.EndsWith("calculated: " & vbCrLf & vbCrLf & "Index # 1", Ui.Boxes(1))
+                   Assert.EndsWith("calculated: " & vbCrLf & vbCrLf & "Index # 2", Ui.Boxes(1))
                End Sub)
     End Sub
 
@@ -266,6 +266,32 @@ Public Class ResultTests
                    Assert.Equal("SetFitPar: Right electrode cannot be set when monaural left mode is used!", m.SetFitPar(1, 0, 1, "", 1, 0))
                    Assert.Equal("SetFitPar: Left electrode cannot be set when monaural right mode is used!", New clsLoudSca(1).SetFitPar(1, 0, 0, "", 1, 0))
                    Assert.StartsWith("SetFitParBin: Invalid mode", New clsLoudSca(2).SetFitParBin(1, 1, 0, "", 1, 0, 1, 0))
+               End Sub)
+    End Sub
+
+    <Fact> Public Sub SetFitParStoresFitsThatAreFound()
+        Ui.Run(Sub()
+                   Dim m As clsLoudSca = Fits()
+                   Dim sAmp As Double, sL As Double
+                   ' after the three loaded fits, with the electrode's MCL
+                   Assert.Equal("", m.SetFitPar(2, 0, 0, "lin", 1, -30))
+                   Assert.Equal("", m.GetAmp(40, sAmp, 2, "lin"))
+                   Assert.Equal(70, sAmp)
+                   ' after UnLoad no fit is found, and a new one takes the first slot
+                   m.UnLoad()
+                   Assert.Equal("GetLoudness: Electrode 1 not found", m.GetLoudness(50, sL, 1, "lin"))
+                   Assert.Equal("", m.SetFitPar(3, 0, 0, "lin", 1, -10))
+                   Assert.Equal("", m.GetAmp(40, sAmp, 3, "lin"))
+                   Assert.Equal(50, sAmp)
+                   Assert.Equal("GetAmp: Electrode 1 not found", m.GetAmp(40, sAmp, 1, "lin"))
+                   ' a fresh binaural model, both ears
+                   m = New clsLoudSca(3)
+                   Assert.Equal("", m.SetFitParBin(1, 2, 0, "", 1, -20, 1, -10))
+                   Assert.Equal("", m.SetFitParBin(3, 4, 0, "", 1, -30, 1, -40))
+                   Assert.Equal("", m.GetAmp(40, sAmp, 1, "", 0))
+                   Assert.Equal(60, sAmp)
+                   Assert.Equal("", m.GetAmp(40, sAmp, 4, "", 1))
+                   Assert.Equal(80, sAmp)
                End Sub)
     End Sub
 End Class
