@@ -421,7 +421,7 @@ Friend Class clsLoudSca
         ' "" or a message. sAmp is written before the THR and MCL checks, so after those errors it
         ' still holds the out-of-range value.
         Dim szErr As String, iFittype As Integer, _
-        sA As Double, sB As Double, sL0 As Double, sITHR As Double, sLTHR As Double, iPulseTrainSpec As Integer
+        sA As Double, sB As Double, sL0 As Double, sITHR As Double, sLTHR As Double, iParNr As Integer
 
         szErr = ""
         If sL > 100.0# And Not bExtrapolate Then
@@ -429,11 +429,10 @@ Friend Class clsLoudSca
             GoTo E_Handle
         End If
 
-        szErr = FindFitPar(lEl, iFittype, lCh, szPulseTrainSpec, sA, sB, sL0, sITHR, sLTHR, iPulseTrainSpec)
+        szErr = FindFitPar(lEl, iFittype, lCh, szPulseTrainSpec, sA, sB, sL0, sITHR, sLTHR, iParNr)
         If Len(szErr) Then GoTo E_Handle
 
-        ' iPulseTrainSpec is the entry index matched by FindFitPar, not a spec number.
-        With LoudData(lCh, iPulseTrainSpec)
+        With LoudData(lCh, iParNr)
             Select Case iFittype
                 Case 0
                     If bExtrapolate Then
@@ -517,11 +516,11 @@ E_Handle:
         ' Converts amplitude sAmp to loudness sL and returns "" or a message. Without
         ' extrapolation, the amplitude must lie within [THR, MCL] of the matched entry.
         Dim szErr As String, iFittype As Integer, sA As Double, _
-        sB As Double, sL0 As Double, sITHR As Double, sLTHR As Double, iPulseTrainSpec As Integer
-        szErr = FindFitPar(lEl, iFittype, lCh, szPulseTrainSpec, sA, sB, sL0, sITHR, sLTHR, iPulseTrainSpec)
+        sB As Double, sL0 As Double, sITHR As Double, sLTHR As Double, iParNr As Integer
+        szErr = FindFitPar(lEl, iFittype, lCh, szPulseTrainSpec, sA, sB, sL0, sITHR, sLTHR, iParNr)
         If Len(szErr) Then GoTo E_Handle
 
-        With LoudData(lCh, iPulseTrainSpec)
+        With LoudData(lCh, iParNr)
             ' Each message is set before its test so that the jump carries it to E_Handle.
             szErr = "Amplitude is above MCL."
             If sAmp > .sMCL And Not bExtrapolate Then GoTo E_Handle
@@ -569,13 +568,13 @@ E_Handle:
         ' extrapolation it returns True without any lookup. Any reason for failure is dropped.
         ' Unlike GetAmp, lCh defaults to 0, which selects the left ear in monLR and binaural mode.
         Dim szErr As String, iFittype As Integer, Sa As Double, sB As Double, _
-        sL0 As Double, sAmp As Double, sITHR As Double, sLTHR As Double, iPulseTrainSpec As Integer
+        sL0 As Double, sAmp As Double, sITHR As Double, sLTHR As Double, iParNr As Integer
         CheckLoudness = True
         If sL > 100.0# And Not bExtrapolate Then GoTo E_Handle
         If Not bExtrapolate Then
-            szErr = FindFitPar(lEl, iFittype, lCh, szPulseTrainSpec, Sa, sB, sL0, sITHR, sLTHR, iPulseTrainSpec)
+            szErr = FindFitPar(lEl, iFittype, lCh, szPulseTrainSpec, Sa, sB, sL0, sITHR, sLTHR, iParNr)
             If Len(szErr) Then GoTo E_Handle
-            With LoudData(lCh, iPulseTrainSpec)
+            With LoudData(lCh, iParNr)
                 Select Case iFittype
                     Case 0
                         If sL >= 0.0# Then
@@ -623,9 +622,7 @@ E_Handle: CheckLoudness = False
         ' MCL and THR come from the electrode's parameters, as in Load, and the ear's count
         ' takes the new entry, so that FindFitPar finds it.
         Dim i As Integer, j As Integer, szErr As String
-        Dim lElv As Integer, lFittypev As Integer
-        Dim sAv As Double, sBv As Double, sL0v As Double
-        Dim sITHRv As Double, sLTHRv As Double, iPulseTrainSpec As Integer
+        Dim iParNr As Integer
         szErr = ""
         ' In a monaural mode only the mode's own ear may be set. monLR and binaural accept either
         ' ear.
@@ -639,10 +636,9 @@ E_Handle: CheckLoudness = False
         End If
         i = LoudData.GetUpperBound(1)
         j = 0
-        For iPulseTrainSpec = IIf(lCh = 0, lNrL, lNrR) - 1 To 0 Step -1
-            lElv = LoudData(lCh, iPulseTrainSpec).lEl
-            If lElv <> 0 Then
-                j = iPulseTrainSpec + 1
+        For iParNr = IIf(lCh = 0, lNrL, lNrR) - 1 To 0 Step -1
+            If LoudData(lCh, iParNr).lEl <> 0 Then
+                j = iParNr + 1
                 Exit For
             End If
         Next
