@@ -134,17 +134,16 @@ canceled:
 		Dim itd As Double
 		Dim szTemp As String
 		Dim uDirection As Integer
-		Dim STD As Single
-		Dim sSTD() As Double
+		Dim lSameRun As Integer
+		Dim sStep() As Double
 		Dim sThr() As Double
-		Dim sLevel() As Double
-		Dim mod_mod_val As Long
-		Dim sAmp2 As Single
+		Dim sMCL() As Double
+		Dim lCorrectRun As Integer
 
 		Select Case glExpType
 			Case 0
-				ReDim sSTD(1), sThr(1), sLevel(1)
-				STD = 0
+				ReDim sStep(1), sThr(1), sMCL(1)
+				lSameRun = 0
 
 				With ItemList
 					pulserem = Val(.Item(lRow, "PULSE REMOVAL"))
@@ -158,17 +157,17 @@ canceled:
 						sAmp(1) = Val(.Item(lRow, "START AMP R"))
 						.Item(lRow, "AMPS") = "[" & sAmp(0).ToString & " " & sAmp(1).ToString & "]"
 					Else
-						Dim Amps, Level As String()
+						Dim Amps, Responses As String()
 						' Splitting "[100 120] [105 125]" on "] [" gives "[100 120" and "105
 						' 125]", so only the first and last pieces keep a bracket, which the
 						' Replace calls below strip. Each piece must hold two numbers, or Amp(1)
 						' is out of range.
 						Amps = Split(.Item(lRow, "AMPS"), "] [")
-						Level = Split(.Item(lRow, "RESPONSES"), " ")
+						Responses = Split(.Item(lRow, "RESPONSES"), " ")
 
 						'if the treshold already appeared once..
-						If UBound(Amps) > UBound(Level) Then
-							ReDim Preserve Amps(UBound(Level))
+						If UBound(Amps) > UBound(Responses) Then
+							ReDim Preserve Amps(UBound(Responses))
 							szTemp = Amps(0)
 							If UBound(Amps) > 0 Then
 								For i = 1 To UBound(Amps)
@@ -198,60 +197,59 @@ canceled:
 
 						' The step is a percentage of each ear's THR..MCL range, so the same
 						' percentage gives different current steps per ear.
-						sSTD(0) = ConvertStepSize(stepsize, glElectrodeL, Implant.EARTYPE.LEFT)
-						sSTD(1) = ConvertStepSize(stepsize, glElectrodeR, Implant.EARTYPE.RIGHT)
+						sStep(0) = ConvertStepSize(stepsize, glElectrodeL, Implant.EARTYPE.LEFT)
+						sStep(1) = ConvertStepSize(stepsize, glElectrodeR, Implant.EARTYPE.RIGHT)
 
 						'Set the Amps - increase or decrease dependent of decrease rule and responses
 						uDirection = Val(.Item(lRow, "DEC. RULE"))
 						'if response is signaled 3 times
-						If CDbl(Level(UBound(Level))) = uDirection Then
+						If CDbl(Responses(UBound(Responses))) = uDirection Then
 							'Count the level
-							For i = -UBound(Level) To LBound(Level)
-								If CDbl(Level(-i)) = uDirection Then
-									STD = STD + 1
+							For i = -UBound(Responses) To LBound(Responses)
+								If CDbl(Responses(-i)) = uDirection Then
+									lSameRun = lSameRun + 1
 								Else
 									Exit For
 								End If
 							Next i
 							'Only decrease the amplitude if it is the 3rd response - or modulo 2
-							mod_mod_val = STD Mod gUp
-							If mod_mod_val = 0 Then
+							If lSameRun Mod gUp = 0 Then
 								'decrease amplitude
 								If uDirection = 0 Then
-									sAmp(0) = sAmp(0) - sSTD(0)
-									sAmp(1) = sAmp(1) - sSTD(1)
+									sAmp(0) = sAmp(0) - sStep(0)
+									sAmp(1) = sAmp(1) - sStep(1)
 								ElseIf uDirection = 1 Then
-									sAmp(0) = sAmp(0) + sSTD(0)
-									sAmp(1) = sAmp(1) + sSTD(1)
+									sAmp(0) = sAmp(0) + sStep(0)
+									sAmp(1) = sAmp(1) + sStep(1)
 								End If
 							End If
 						Else
 							'increase amplitude
 							If uDirection = 0 Then
-								sAmp(0) = sAmp(0) + sSTD(0)
-								sAmp(1) = sAmp(1) + sSTD(1)
+								sAmp(0) = sAmp(0) + sStep(0)
+								sAmp(1) = sAmp(1) + sStep(1)
 							ElseIf uDirection = 1 Then
-								sAmp(0) = sAmp(0) - sSTD(0)
-								sAmp(1) = sAmp(1) - sSTD(1)
+								sAmp(0) = sAmp(0) - sStep(0)
+								sAmp(1) = sAmp(1) - sStep(1)
 							End If
 						End If
 
 
 						'write new amplitude to the item list
-						If UBound(Amps) <= UBound(Level) Then
+						If UBound(Amps) <= UBound(Responses) Then
 							.Item(lRow, "Amps") = .Item(lRow, "AMPS") & " [" & TStr(Math.Round(sAmp(0), 1)) & " " & TStr(Math.Round(sAmp(1), 1)) & "]"
 						End If
 						.SetOptimalColWidth()
 					End If
 
 					sThr(0) = gfreqParL(glElectrodeL - 1).sTHR
-					sLevel(0) = gfreqParL(glElectrodeL - 1).sMCL
+					sMCL(0) = gfreqParL(glElectrodeL - 1).sMCL
 
 					sThr(1) = gfreqParR(glElectrodeR - 1).sTHR
-					sLevel(1) = gfreqParR(glElectrodeR - 1).sMCL
+					sMCL(1) = gfreqParR(glElectrodeR - 1).sMCL
 
 					'if the amplitudes are out of range, mark the item
-					If sAmp(0) < sThr(0) Or sAmp(0) > sLevel(0) Or sAmp(1) < sThr(1) Or sAmp(1) > sLevel(1) Then GoTo AmpOutOfRange
+					If sAmp(0) < sThr(0) Or sAmp(0) > sMCL(0) Or sAmp(1) < sThr(1) Or sAmp(1) > sMCL(1) Then GoTo AmpOutOfRange
 				End With
 
 				'******************************************************************************
@@ -311,8 +309,8 @@ canceled:
 				If Len(szTemp) Then GoTo Error_Label
 			Case 1
 				'Set up the start levels
-				sAmp2 = 0
-				itd = 0.0D
+				lCorrectRun = 0
+				itd = 0.0#
 
 				With ItemList
 
@@ -357,14 +355,13 @@ canceled:
 							'Count the level
 							For i = -UBound(correct) To LBound(correct)
 								If Val(correct(-i)) = 1 Then
-									sAmp2 = sAmp2 + 1
+									lCorrectRun = lCorrectRun + 1
 								Else
 									Exit For
 								End If
 							Next i
 							'Only decrease the ITD if it is the 3rd response - or modulo 2
-							mod_mod_val = CInt(sAmp2) Mod gUp
-							If mod_mod_val = 0 Then
+							If lCorrectRun Mod gUp = 0 Then
 								'decrease ITD
 								itd = itd - stepsize
 							End If
@@ -375,7 +372,7 @@ canceled:
 
 						' ITD is kept at zero or above; only the upper limit, gTerminateITD, ends
 						' the row.
-						If itd < 0.0D Then itd = 0.0D
+						If itd < 0.0# Then itd = 0.0#
 
 						'write new ITD to the item list
 						If UBound(itds) <= UBound(correct) Then
@@ -796,23 +793,21 @@ default_err:
 	''' is 0.
 	''' </summary>
 	Private Function ConvertStepSize(ByVal sStepDR As Double, ByVal lElectrode As Long, ByVal Ear As Implant.EARTYPE) As Double
-		Dim sStart As Double
-		Dim sCurr As Double
-		Dim STD As Double
+		Dim sTHR As Double
+		Dim sMCL As Double
 
 		Select Case Ear
 			Case Implant.EARTYPE.LEFT
-				sStart = gfreqParL(lElectrode - 1).sTHR
-				sCurr = gfreqParL(lElectrode - 1).sMCL
+				sTHR = gfreqParL(lElectrode - 1).sTHR
+				sMCL = gfreqParL(lElectrode - 1).sMCL
 			Case Implant.EARTYPE.RIGHT
-				sStart = gfreqParR(lElectrode - 1).sTHR
-				sCurr = gfreqParR(lElectrode - 1).sMCL
+				sTHR = gfreqParR(lElectrode - 1).sTHR
+				sMCL = gfreqParR(lElectrode - 1).sMCL
 		End Select
 
 		' Percent of the THR..MCL range, rounded to whole units with banker's rounding; e.g. step
 		' 10 on 100..200 gives 10, and step 5 on a range of 50 gives 2.5, which rounds to 2.
-		STD = Math.Round(sStepDR * (sCurr - sStart) / 100)
-		ConvertStepSize = STD
+		ConvertStepSize = Math.Round(sStepDR * (sMCL - sTHR) / 100)
 	End Function
 #End Region
 End Module
