@@ -48,7 +48,7 @@ Module Events
         gszExpRequestText(1) = "War der zweite Ton links oder rechts vom ersten Ton?"       '"Was the second tone right or left of the first tone?"
         FWintern.glExpMode(1) = 0
         ' "Links" is response 0 and "Rechts" is response 1. Types 1 to 3 compare these indices
-        ' with iur or CHANNEL.
+        ' with iTarget or CHANNEL.
         FWintern.gszExpResponseNames(1) = "Links" & FWintern.cResponseNameSeparator & "Rechts"                              '"Left" "Right"
         FWintern.glExpAFC(1) = 2
         FWintern.glExpIFC(1) = 2
@@ -157,7 +157,7 @@ Module Events
             .szUnit = "-down method"
             .Flags = CType(531, FWintern.VariableFlags)
             .dMin = 1
-            .varDefault = CStr(2)
+            .varDefault = "2"
         End With
 
         ' Slots 9 to 11 get only a name and flags; no default, unit or range is set for them.
@@ -312,14 +312,14 @@ Module Events
         Select Case lType
 
             Case 1, 2, 3
-                lKeys(0) = 100
-                lKeys(1) = 102
-                frmExp.SetResponseKeys(lKeys, 107, 107)
+                lKeys(0) = Keys.NumPad4
+                lKeys(1) = Keys.NumPad6
+                frmExp.SetResponseKeys(lKeys, Keys.Add, Keys.Add)
 
             Case 0
-                lKeys(0) = 97
-                lKeys(1) = 98
-                frmExp.SetResponseKeys(lKeys, 107, 107)
+                lKeys(0) = Keys.NumPad1
+                lKeys(1) = Keys.NumPad2
+                frmExp.SetResponseKeys(lKeys, Keys.Add, Keys.Add)
 
         End Select
 
@@ -355,7 +355,7 @@ Module Events
         ' list in place.
         If IsNothing(gPulseRem) Then
             szError = "No conditions for pulse removal defined!"
-            GoTo NoErr
+            GoTo ErrExit
         End If
 
         With FWintern.ItemList
@@ -367,17 +367,17 @@ Module Events
                 Case 0
                     If IsNothing(gDecRule) Then
                         szError = "No decision rule defined!"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
                     If IsNothing(gAmpL) Then
                         szError = "No amplitudes defined!"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
                     ' Amplitudes and rules are paired by position i2. gAmpR is read with the same
                     ' index as gAmpL.
                     If UBound(gAmpL) <> UBound(gDecRule) Then
                         szError = "Number of starting amplitudes and decision rules not equal!"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
                     ' The pulse-removal loop is outer and the rule loop inner. For example, 5
                     ' pulse-removal values × 2 rules give 10 items with INDEX 1 to 10.
@@ -419,7 +419,7 @@ Module Events
                         ' must have the same length.
                         If UBound(gAmpL) <> UBound(gLoud) Then
                             szError = "Number of amplitudes and loudness units not equal!"
-                            GoTo NoErr
+                            GoTo ErrExit
                         End If
                         lCount = 0      ' counts all items
                         For i1 = 0 To UBound(gPulseRem)
@@ -446,14 +446,14 @@ Module Events
                         Next
                     ElseIf IsNothing(gAmpL) And IsNothing(gLoud) Then
                         szError = "Neither amplitudes nor loudness units defined!"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
 
 
                 Case 2, 3
                     If IsNothing(gITD) Then
                         szError = "No ITDs defined"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
                     If Not IsNothing(gAmpL) And IsNothing(gLoud) Then
                         ' The amplitude loop is outermost, then pulse removal, then ITD, and each
@@ -489,7 +489,7 @@ Module Events
                     ElseIf Not IsNothing(gAmpL) And Not IsNothing(gLoud) Then
                         If UBound(gAmpL) <> UBound(gLoud) Then
                             szError = "Number of amplitudes and loudness units not equal!"
-                            GoTo NoErr
+                            GoTo ErrExit
                         End If
                         lCount = 0
                         For i3 = 0 To UBound(gAmpL)
@@ -542,7 +542,7 @@ Module Events
                         Next
                     ElseIf IsNothing(gAmpL) And IsNothing(gLoud) Then
                         szError = "Neither amplitudes nor loudness units defined!"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
 
             End Select
@@ -553,7 +553,7 @@ Module Events
         End With
         Exit Function
 
-NoErr:
+ErrExit:
         ' Every error path sets szError and leaves lRes at 0, so the message shown is szError and
         ' the function returns 1.
         If Len(szError) = 0 Then szError = TStr(lRes)
@@ -584,11 +584,11 @@ NoErr:
 
         Dim szError As String
         Dim dEndTime As Decimal
-        Dim szTmpDirL As String
-        Dim szTmpDirR As String
+        Dim szRefL As String
+        Dim szRefR As String
 
-        szTmpDirL = ""
-        szTmpDirR = ""
+        szRefL = ""
+        szRefR = ""
 
         ' A zero-length wait is made before the timed steps; its return value is ignored.
         WaitHP(dEndTime, 0)
@@ -596,21 +596,21 @@ NoErr:
         ' set current item
         ItemList.ItemIndex = lRow
 
-        szError = Create.CreateStimSequence(lRow, szLeft, szRight, szTmpDirL, szTmpDirR)
+        szError = Create.CreateStimSequence(lRow, szLeft, szRight, szRefL, szRefR)
 
         If Len(szError) Then
-            GoTo NoErr
+            GoTo ErrExit
         End If
 
         ' Same timeout as in the experiment. It is returned to the caller through lTO.
         lTO = Config.gStimLength + (glOffsetL / 1000)
 
-        ' The reference files (szTmpDirL/szTmpDirR) are loaded and played first, and the target
+        ' The reference files (szRefL/szRefR) are loaded and played first, and the target
         ' files (szLeft/szRight) second.
-        szError = LoadStimulationFile(szTmpDirL, szTmpDirR, 0, 0)
+        szError = LoadStimulationFile(szRefL, szRefR, 0, 0)
 
         If Len(szError) Then
-            GoTo NoErr
+            GoTo ErrExit
         End If
 
         '--- Print status and wait for the specified time 
@@ -626,12 +626,12 @@ NoErr:
             frmMain.SetStatus("Stimulation canceled")
         Else
             szError = StartStimulation()
-            If Len(szError) Then GoTo NoErr
+            If Len(szError) Then GoTo ErrExit
 
             frmMain.SetStatus("Stimulation in process - Please wait...")
             ' The wait allows twice the expected stimulus time.
             szError = WaitForReady(lTO * 2, 0)
-            If Len(szError) Then GoTo NoErr
+            If Len(szError) Then GoTo ErrExit
 
             If FWintern.gblnCancel = True Then
                 frmMain.SetStatus("Stimulation canceled")
@@ -645,7 +645,7 @@ NoErr:
                 If FWintern.gblnCancel = True Then
                     frmMain.SetStatus("Stimulation canceled")
                 Else
-                    If Len(szError) Then GoTo NoErr
+                    If Len(szError) Then GoTo ErrExit
 
                     frmMain.SetOutputStatus(0, fOutputStatus.osDismantling)
                     frmMain.SetOutputStatus(1, fOutputStatus.osDismantling)
@@ -658,11 +658,11 @@ NoErr:
                     End If
 
                     szError = StartStimulation()
-                    If Len(szError) Then GoTo NoErr
+                    If Len(szError) Then GoTo ErrExit
 
                     frmMain.SetStatus("Stimulation in process - Please wait...")
                     szError = WaitForReady(lTO * 2, 0)
-                    If Len(szError) Then GoTo NoErr
+                    If Len(szError) Then GoTo ErrExit
 
                 End If ' message canceled
             End If ' message canceled
@@ -671,7 +671,7 @@ NoErr:
         szError = ""
         GoTo Finish
 
-NoErr:
+ErrExit:
         szError = "Stimulate Selected Item: " & szError
         GoTo Finish
 
@@ -701,13 +701,13 @@ Finish:
         Dim szError As String
         Dim szTmpL As String
         Dim szTmpR As String
-        Dim szTmpDirL As String
-        Dim szTmpDirR As String
+        Dim szRefL As String
+        Dim szRefR As String
 
         szTmpL = ""
         szTmpR = ""
-        szTmpDirL = ""
-        szTmpDirR = ""
+        szRefL = ""
+        szRefR = ""
 
         With FWintern.ItemList
             ' Only type 2 creates stimuli here. Types 0 and 1 do nothing, and type 3 matches no
@@ -716,7 +716,7 @@ Finish:
                 Case 2
                     For i = 0 To .ItemCount - 1
                         .ItemIndex = i
-                        szError = Create.CreateStimSequence(i, szTmpL, szTmpR, szTmpDirL, szTmpDirR)
+                        szError = Create.CreateStimSequence(i, szTmpL, szTmpR, szRefL, szRefR)
                         If Len(szError) > 0 Then GoTo Scram
                         ' Do not remove! Waiting for Cancel input.
                         '   If you move or remove this function call, be sure to prevent nested call of this
@@ -834,17 +834,17 @@ Finish:
         '   - Until all items are finished, redo the above steps with the next item.
         Dim szError As String
         Dim dEndTime As Decimal
-        Dim strTmpL1 As String
+        Dim strSide As String
         Dim szTmpL As String
         Dim szTmpR As String
-        Dim szTmpDirL As String
-        Dim szTmpDirR As String
+        Dim szRefL As String
+        Dim szRefR As String
 
         szError = ""
         szTmpL = ""
         szTmpR = ""
-        szTmpDirL = ""
-        szTmpDirR = ""
+        szRefL = ""
+        szRefR = ""
 
         ' set prog bar to 0
         With frmExp
@@ -865,14 +865,14 @@ Finish:
         Dim ie As Int32
         Dim iAFCcorrect As Integer
         Dim lturnarounds As Int64
-        Dim corrreval As Single
+        Dim sCorrectSum As Single
         Dim strturnarnd() As String
         Dim strcorrect() As String
         Dim strAmps() As String
-        Dim i, iur, iturnami As Int32
+        Dim i, iTarget, iDecRule As Int32
         Dim strAmpl As String
-        Dim strFile() As String
-        Dim itemno As Int32
+        Dim strItds() As String
+        Dim iResponse As Int32
         Dim lTO As Int32
         Dim Direct As Boolean
 
@@ -886,13 +886,13 @@ Finish:
                 If gNta < 1 Then
                     szError = "Number of Turnarounds (" & TStr(gNta) & ") must be at least 1!" & vbNewLine & _
                               "(Settings -> Constants -> Turnarounds)"
-                    GoTo NoErr
+                    GoTo ErrExit
                 End If
 
                 If gNtaCalc < 1 Then
                     szError = "Number of Turnarounds for Calculation (" & TStr(gNtaCalc) & ") must be at least 1!" & vbNewLine & _
                               "(Settings -> Constants -> Turnarounds for Calculation)"
-                    GoTo NoErr
+                    GoTo ErrExit
                 End If
 
                 ' Equal counts are allowed; only more calculation turnarounds than total
@@ -902,14 +902,14 @@ Finish:
                             ") may not be less than Number of Turnarounds for Calculation (" & TStr(gNtaCalc) & ")!" & vbNewLine & _
                               "(Settings -> Constants -> Turnarounds)" & vbNewLine & _
                               "(Settings -> Constants -> Turnarounds for Calculation)"
-                    GoTo NoErr
+                    GoTo ErrExit
                 End If
 
                 If gStepSizeEnd < 0 Then
                     szError = "Minimum Step Size (" & TStr(gStepSizeEnd) & _
                               ") may not be negative!" & vbNewLine & _
                               "(Settings -> Constants -> Min. Step Size)"
-                    GoTo NoErr
+                    GoTo ErrExit
                 End If
 
 
@@ -917,13 +917,13 @@ Finish:
                     szError = "Factor to decrease stepsize (" & TStr(gStepSizeFactor) & _
                               ") must be between 0 and 1!" & vbNewLine & _
                               "(Settings -> Constants -> Factor to decrease Step Size)"
-                    GoTo NoErr
+                    GoTo ErrExit
                 End If
 
                 If gStimLength < 1 Then
                     szError = "Stimulus Duration (" & TStr(gStimLength) & " ms) too short!" & _
                               vbNewLine & "(Settings -> Constants -> Stimulus Duration)"
-                    GoTo NoErr
+                    GoTo ErrExit
                 End If
 
 
@@ -931,7 +931,7 @@ Finish:
                     szError = "Number of Interleaved Items must be at least 1!" & vbNewLine & _
                               "(1: No items interleaved)" & vbNewLine & _
                               "(Settings -> Constants -> Number of Interleaved Items)"
-                    GoTo NoErr
+                    GoTo ErrExit
                 End If
 
                 ' Ask user if number of turnarounds is odd - It is recommended to use even values
@@ -967,7 +967,7 @@ Finish:
 
                 If Len(szError) Then
                     szError = "The following errors occured:" & vbNewLine & szError
-                    GoTo NoErr
+                    GoTo ErrExit
                 End If
 
                 frmExp.SetRequestText(gszExpRequestText(glExpType), _
@@ -1004,22 +1004,22 @@ Finish:
                     'Set wait for subject status
                     frmMain.SetStatus("Waiting for subject...")
                     frmExp.EnableResponse(False)
-                    itemno = -1
+                    iResponse = -1
 
                     ' This wait ends on resume, repeat, abort or cancel. Repeat leaves the loop
                     ' the same way as resume.
                     Do
                         System.Windows.Forms.Application.DoEvents()
-                        frmExp.GetResponse(itemno)
-                    Loop Until itemno = FWintern.Response.rResumeCommand _
-                        Or itemno = FWintern.Response.rAbortCommand _
-                        Or itemno = FWintern.Response.rRepeatCommand _
+                        frmExp.GetResponse(iResponse)
+                    Loop Until iResponse = FWintern.Response.rResumeCommand _
+                        Or iResponse = FWintern.Response.rAbortCommand _
+                        Or iResponse = FWintern.Response.rRepeatCommand _
                         Or FWintern.gblnCancel = True
 
                     frmExp.DisableResponse()
 
                     If gblnCancel = True Then GoTo Canceled
-                    If itemno = FWintern.Response.rAbortCommand Then GoTo Canceled
+                    If iResponse = FWintern.Response.rAbortCommand Then GoTo Canceled
 
 
                     frmExp.ShowStimScreen(256, 0)
@@ -1028,11 +1028,11 @@ Finish:
                     WaitHP(dEndTime, 0)
 
                     ' File necessary for item
-                    szError = Create.CreateStimSequence(ITEMLST.ItemIndex, szTmpL, szTmpR, szTmpDirL, szTmpDirR)
+                    szError = Create.CreateStimSequence(ITEMLST.ItemIndex, szTmpL, szTmpR, szRefL, szRefR)
                     ' "SkipItem" skips this trial without stimulation or response and leaves the
                     ' item status unchanged. Any other error text ends the run.
                     If Len(szError) Then
-                        If szError = "SkipItem" Then GoTo PreventStim Else GoTo NoErr
+                        If szError = "SkipItem" Then GoTo PreventStim Else GoTo ErrExit
                     End If
 
                     ' gStimLength is in ms and glOffsetL is divided by 1000 before being added.
@@ -1046,18 +1046,18 @@ Finish:
 
                     ' Rnd returns a value in [0, 1), so 2 * Rnd() + 1 lies in [1, 3) and Int gives
                     ' 1 or 2 with about equal chance. Randomize reseeds before every trial.
-                    iur = Int(2 * Rnd() + 1)
+                    iTarget = Int(2 * Rnd() + 1)
 
-                    ' iur 2 plays the reference first and the target second; iur 1 plays them the
-                    ' other way round. Direct records which order was used for the response
-                    ' normalization below.
-                    If iur = 2 Then
+                    ' iTarget 2 plays the reference first and the target second; iTarget 1 plays
+                    ' them the other way round. Direct records which order was used for the
+                    ' response normalization below.
+                    If iTarget = 2 Then
 
                         Direct = False
 
                         '--- Load reference stimulus
-                        szError = LoadStimulationFile(szTmpDirL, szTmpDirR, 0, 0)
-                        If Len(szError) Then GoTo NoErr
+                        szError = LoadStimulationFile(szRefL, szRefR, 0, 0)
+                        If Len(szError) Then GoTo ErrExit
 
                         frmMain.SetOutputStatus(0, fOutputStatus.osDismantling)
                         frmMain.SetOutputStatus(1, fOutputStatus.osDismantling)
@@ -1073,10 +1073,10 @@ Finish:
 
                         frmMain.SetStatus("Starting stimulation: Reference [1]")
                         szError = StartStimulation()
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         szError = WaitForReady(2 * lTO, 0)
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         ' Wait specified Timeout
                         If WaitHP(dEndTime, 0) Then GoTo Canceled
@@ -1087,7 +1087,7 @@ Finish:
 
                         '--- Load target stimulus
                         szError = LoadStimulationFile(szTmpL, szTmpR, 0, 0)
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         frmMain.SetOutputStatus(0, fOutputStatus.osDismantling)
                         frmMain.SetOutputStatus(1, fOutputStatus.osDismantling)
@@ -1101,21 +1101,21 @@ Finish:
                         If WaitHP(dEndTime, glPreStimVisu) Then GoTo Canceled
                         frmMain.SetStatus("Starting stimulation: Target [2]")
                         szError = StartStimulation()
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         ' Enable response buttons - do not enable earlier
                         frmExp.EnableResponse(True)                  ' Enable response
 
                         szError = WaitForReady(2 * lTO, 0)
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
-                    ElseIf iur = 1 Then
+                    ElseIf iTarget = 1 Then
 
                         Direct = True
 
                         '--- Load target stimulus
                         szError = LoadStimulationFile(szTmpL, szTmpR, 0, 0)
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         frmMain.SetOutputStatus(0, fOutputStatus.osDismantling)
                         frmMain.SetOutputStatus(1, fOutputStatus.osDismantling)
@@ -1131,10 +1131,10 @@ Finish:
                         If WaitHP(dEndTime, glPreStimVisu) Then GoTo Canceled
                         frmMain.SetStatus("Starting stimulation: Target [1]")
                         szError = StartStimulation()
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         szError = WaitForReady(2 * lTO, 0)
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         ' Wait specified Timeout
                         If WaitHP(dEndTime, 0) Then GoTo Canceled
@@ -1144,8 +1144,8 @@ Finish:
                         System.Windows.Forms.Application.DoEvents()
 
                         '--- Load reference stimulus
-                        szError = LoadStimulationFile(szTmpDirL, szTmpDirR, 0, 0)
-                        If Len(szError) Then GoTo NoErr
+                        szError = LoadStimulationFile(szRefL, szRefR, 0, 0)
+                        If Len(szError) Then GoTo ErrExit
 
                         frmMain.SetOutputStatus(0, fOutputStatus.osDismantling)
                         frmMain.SetOutputStatus(1, fOutputStatus.osDismantling)
@@ -1158,13 +1158,13 @@ Finish:
                         If WaitHP(dEndTime, glPreStimVisu) Then GoTo Canceled
                         frmMain.SetStatus("Starting stimulation: Reference [2]")
                         szError = StartStimulation()
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         ' Enable response buttons - do not enable earlier
                         frmExp.EnableResponse(True)                  ' Enable response
 
                         szError = WaitForReady(2 * lTO, 0)
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
 
                     End If
@@ -1181,20 +1181,20 @@ Finish:
 
                     'Wait again: get response
                     frmMain.SetStatus("Waiting for subject response...")
-                    itemno = -1
+                    iResponse = -1
 
                     ' Only indices 0 to glExpAFC - 1, abort or cancel end this wait; resume and
                     ' repeat are ignored while an answer is due.
                     Do
                         System.Windows.Forms.Application.DoEvents()
-                        frmExp.GetResponse(itemno)
-                    Loop Until (itemno >= 0 And itemno < glExpAFC(glExpType)) _
-                        Or itemno = FWintern.Response.rAbortCommand _
+                        frmExp.GetResponse(iResponse)
+                    Loop Until (iResponse >= 0 And iResponse < glExpAFC(glExpType)) _
+                        Or iResponse = FWintern.Response.rAbortCommand _
                         Or gblnCancel = True
                     frmExp.DisableResponse()
 
                     If gblnCancel = True Then GoTo Canceled
-                    If itemno = FWintern.Response.rAbortCommand Then GoTo Canceled
+                    If iResponse = FWintern.Response.rAbortCommand Then GoTo Canceled
 
                     iAFCcorrect = 0
 
@@ -1208,37 +1208,37 @@ Finish:
                     ' play order. The decision rule below is compared against this normalized
                     ' value.
                     If Not Direct Then
-                        ' VB converts True to -1, so -CInt(itemno = 0) is 1 for response 0 and 0
+                        ' VB converts True to -1, so -CInt(iResponse = 0) is 1 for response 0 and 0
                         ' for response 1, and Abs keeps it at 0 or 1. For example, response 1
                         ' ("Zweites lauter") becomes 0 and response 0 becomes 1.
-                        itemno = Abs(-CInt(itemno = 0))
+                        iResponse = Abs(-CInt(iResponse = 0))
                     End If
 
-                    iturnami = CInt(Val(ITEMLST.Item(ITEMLST.ItemIndex, "DEC. RULE")))
+                    iDecRule = CInt(Val(ITEMLST.Item(ITEMLST.ItemIndex, "DEC. RULE")))
 
                     ' A normalized response equal to the item's decision rule extends the run and
                     ' is reported as "Correct"; any other response is reported as "Wrong". These
                     ' words describe the match with the rule, not a right answer.
-                    If itemno = iturnami Then
+                    If iResponse = iDecRule Then
 
                         If Len(ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES")) = 0 Then
                             'if there's no response yet, set the first response
-                            ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") = itemno.ToString
+                            ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") = iResponse.ToString
                         Else
                             'otherwise, add it into the list.
-                            ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") = ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") & " " & itemno.ToString
+                            ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") = ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") & " " & iResponse.ToString
                         End If
 
 
                         strturnarnd = Split(ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES"), " ")
 
                         'count the equal responses in a row, starting with the last one
-                        For itemno = -UBound(strturnarnd) To LBound(strturnarnd)
+                        For iResponse = -UBound(strturnarnd) To LBound(strturnarnd)
                             ' Under Option Strict Off the text token is converted for the
                             ' comparison with the integer rule. The count stops at the first token
                             ' that differs, so iAFCcorrect is the length of the run that ends with
                             ' the current response.
-                            If strturnarnd(-itemno) = iturnami Then
+                            If strturnarnd(-iResponse) = iDecRule Then
 
                                 iAFCcorrect = iAFCcorrect + 1
 
@@ -1248,13 +1248,13 @@ Finish:
 
                             End If
 
-                        Next itemno
+                        Next iResponse
 
                         ' The result is zero whenever the run length is a multiple of gUp. For
                         ' example, with gUp 2, runs of 2 and 4 give 0 and a run of 3 gives 1.
-                        lturnarounds = CInt(iAFCcorrect Mod gUp)
+                        lturnarounds = iAFCcorrect Mod gUp
 
-                        If lturnarounds = CLng(0) Then
+                        If lturnarounds = 0 Then
 
                             ' After a full run this value is used only in the status text below.
                             lturnarounds = gUp
@@ -1267,7 +1267,7 @@ Finish:
                                 ' only the first full run after a change is a turnaround. With gUp
                                 ' 2 and rule 0, "1 0 0" is a turnaround (index 0 holds "1"). "0 0
                                 ' 0 0" is not (index 1 holds "0").
-                                If strturnarnd(UBound(strturnarnd) - gUp) <> iturnami Then
+                                If strturnarnd(UBound(strturnarnd) - gUp) <> iDecRule Then
 
                                     Console.WriteLine("TURNAROUND")
 
@@ -1328,11 +1328,11 @@ Finish:
 
                                         ' The threshold is calculated once the count reaches gNta.
                                         ' The item becomes FinishedOK only if the calculation
-                                        ' returns no error. Otherwise NoErr marks the item
+                                        ' returns no error. Otherwise ErrExit marks the item
                                         ' FinishedError.
                                         szError = Result.CalcThrStdForItem(ITEMLST.ItemIndex)
 
-                                        If Len(szError) Then GoTo NoErr
+                                        If Len(szError) Then GoTo ErrExit
 
                                         ITEMLST.ItemStatus(ITEMLST.ItemIndex) = clsItemList.Status.FinishedOK
 
@@ -1365,10 +1365,10 @@ Finish:
 
                         If Len(ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES")) = 0 Then
                             'if there's no response yet, set the first response
-                            ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") = itemno.ToString
+                            ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") = iResponse.ToString
                         Else
                             'otherwise, add it into the list.
-                            ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") = ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") & " " & itemno.ToString
+                            ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") = ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES") & " " & iResponse.ToString
                         End If
 
                         strturnarnd = Split(ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSES"), " ")
@@ -1390,7 +1390,7 @@ Finish:
                             ' full run. With gUp 2: rule 0 and "0 0 1" gives sum 0, a turnaround;
                             ' rule 1 and "1 1 0" gives sum 2, a turnaround; "1 0 1" under rule 0
                             ' gives sum 1, none.
-                            If (iAFCcorrect = 0 AndAlso iturnami = 0) OrElse (iAFCcorrect = gUp AndAlso iturnami = 1) Then
+                            If (iAFCcorrect = 0 AndAlso iDecRule = 0) OrElse (iAFCcorrect = gUp AndAlso iDecRule = 1) Then
 
                                 Console.WriteLine("TURNAROUND")
 
@@ -1432,13 +1432,13 @@ Finish:
                                 If UBound(strturnarnd) + 1 >= gNta Then
 
                                     ' In this branch the status is set before the calculation. If
-                                    ' the calculation fails, NoErr overwrites it with
+                                    ' the calculation fails, ErrExit overwrites it with
                                     ' FinishedError.
                                     ITEMLST.ItemStatus(ITEMLST.ItemIndex, "") = clsItemList.Status.FinishedOK
 
                                     szError = Result.CalcThrStdForItem(ITEMLST.ItemIndex)
 
-                                    If Len(szError) Then GoTo NoErr
+                                    If Len(szError) Then GoTo ErrExit
 
                                 End If
 
@@ -1475,7 +1475,7 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
             ' turnarounds are collected until gNta is reached.
             Case 1
 
-                strTmpL1 = ""
+                strSide = ""
                 ' Only used to show the current ITD in the status text.
                 Dim dbITDref As Double
                 dbITDref = 0
@@ -1486,13 +1486,13 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
                     If gNta < 1 Then
                         szError = "Number of Turnarounds (" & TStr(gNta) & ") must be at least 1!" & vbNewLine & _
                                   "(Settings -> Constants -> Turnarounds)"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
 
                     If gNtaCalc < 1 Then
                         szError = "Number of Turnarounds for Calculation (" & TStr(gNtaCalc) & ") must be at least 1!" & vbNewLine & _
                                   "(Settings -> Constants -> Turnarounds for Calculation)"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
 
                     If gNtaCalc > gNta Then
@@ -1500,34 +1500,34 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
                                 ") may not be less than Number of Turnarounds for Calculation (" & TStr(gNtaCalc) & ")!" & vbNewLine & _
                                   "(Settings -> Constants -> Turnarounds)" & vbNewLine & _
                                   "(Settings -> Constants -> Turnarounds for Calculation)"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
 
                     If gStepSizeEnd < 0 Then
                         szError = "Minimum Step Size (" & TStr(gStepSizeEnd) & _
                                   ") may not be negative!" & vbNewLine & _
                                   "(Settings -> Constants -> Min. Step Size)"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
 
                     If gStepSizeFactor > 1 Then
                         szError = "Stepsize (" & TStr(gStepSizeFactor) & _
                                   ") must be between 0 and 1!" & vbNewLine & _
                                   "(Settings -> Constants -> Factor to decrease Step Size)"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
 
                     If gStimLength < 1 Then
                         szError = "Stimulus Duration (" & TStr(gStimLength) & " ms) too short!" & _
                                   vbNewLine & "(Settings -> Constants -> Stimulus Duration)"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
 
                     If gNumberInterleaved < 1 Then
                         szError = "Number of Interleaved Items must be at least 1!" & vbNewLine & _
                                   "(1: No items interleaved)" & vbNewLine & _
                                   "(Settings -> Constants -> Number of Interleaved Items)"
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
                     ' Ask user if number of turnarounds is odd - It is recommended to use even values
                     If gNtaCalc Mod 2 = 1 Then
@@ -1540,7 +1540,7 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
 
                     If Len(szError) Then
                         szError = "The following errors occured:" & vbNewLine & szError
-                        GoTo NoErr
+                        GoTo ErrExit
                     End If
 
                     frmExp.SetRequestText(gszExpRequestText(glExpType), _
@@ -1575,20 +1575,20 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
                         'Set wait for subject status
                         frmMain.SetStatus("Waiting for subject...")
                         frmExp.EnableResponse(False)
-                        itemno = -1
+                        iResponse = -1
 
                         Do
                             System.Windows.Forms.Application.DoEvents()
-                            frmExp.GetResponse(itemno)
-                        Loop Until itemno = FWintern.Response.rResumeCommand _
-                            Or itemno = FWintern.Response.rAbortCommand _
-                            Or itemno = FWintern.Response.rRepeatCommand _
+                            frmExp.GetResponse(iResponse)
+                        Loop Until iResponse = FWintern.Response.rResumeCommand _
+                            Or iResponse = FWintern.Response.rAbortCommand _
+                            Or iResponse = FWintern.Response.rRepeatCommand _
                             Or FWintern.gblnCancel = True
 
                         frmExp.DisableResponse()
 
                         If gblnCancel = True Then GoTo Canceled
-                        If itemno = FWintern.Response.rAbortCommand Then GoTo Canceled
+                        If iResponse = FWintern.Response.rAbortCommand Then GoTo Canceled
 
 
                         frmExp.ShowStimScreen(256, 0)
@@ -1597,11 +1597,11 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
                         WaitHP(dEndTime, 0)
                         ' File necessary for item
 
-                        szError = Create.CreateStimSequence(ITEMLST.ItemIndex, szTmpL, szTmpR, szTmpDirL, szTmpDirR)
+                        szError = Create.CreateStimSequence(ITEMLST.ItemIndex, szTmpL, szTmpR, szRefL, szRefR)
                         If Len(szError) Then
                             ' As in type 0, "SkipItem" jumps past stimulation and scoring; any
                             ' other error ends the run.
-                            If szError = "SkipItem" Then GoTo ByPass Else GoTo NoErr
+                            If szError = "SkipItem" Then GoTo ByPass Else GoTo ErrExit
                         End If
 
                         lTO = gStimLength + (glOffsetL / 1000)
@@ -1610,11 +1610,11 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
                         Randomize()
 
                         'chooses the target side: 0 left, 1 right
-                        iur = Int(2 * Rnd())
+                        iTarget = Int(2 * Rnd())
 
                         '--- Load reference stimulus
-                        szError = LoadStimulationFile(szTmpDirL, szTmpDirR, 0, 0)
-                        If Len(szError) Then GoTo NoErr
+                        szError = LoadStimulationFile(szRefL, szRefR, 0, 0)
+                        If Len(szError) Then GoTo ErrExit
 
                         frmMain.SetOutputStatus(0, fOutputStatus.osDismantling)
                         frmMain.SetOutputStatus(1, fOutputStatus.osDismantling)
@@ -1630,10 +1630,10 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
 
                         frmMain.SetStatus("Starting stimulation: Reference")
                         szError = StartStimulation()
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         szError = WaitForReady(2 * lTO, 0)
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         ' Wait specified Timeout
                         If WaitHP(dEndTime, 0) Then GoTo Canceled
@@ -1643,17 +1643,18 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
                         System.Windows.Forms.Application.DoEvents()
 
                         '--- Load target stimulus
-                        If iur = 0 Then
-                            ' Only one side of the target interval differs from the reference. iur
-                            ' 0 keeps the left reference file and takes the right target file; iur
-                            ' 1 takes the left target file with the right reference file.
-                            szError = LoadStimulationFile(szTmpDirL, szTmpR, 0, 0)
-                            strTmpL1 = "left"
-                        ElseIf iur = 1 Then
-                            szError = LoadStimulationFile(szTmpL, szTmpDirR, 0, 0)
-                            strTmpL1 = "right"
+                        If iTarget = 0 Then
+                            ' Only one side of the target interval differs from the reference.
+                            ' iTarget 0 keeps the left reference file and takes the right target
+                            ' file; iTarget 1 takes the left target file with the right reference
+                            ' file.
+                            szError = LoadStimulationFile(szRefL, szTmpR, 0, 0)
+                            strSide = "left"
+                        ElseIf iTarget = 1 Then
+                            szError = LoadStimulationFile(szTmpL, szRefR, 0, 0)
+                            strSide = "right"
                         End If
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         frmMain.SetOutputStatus(0, fOutputStatus.osDismantling)
                         frmMain.SetOutputStatus(1, fOutputStatus.osDismantling)
@@ -1668,19 +1669,19 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
 
                         ' The last ALL ITDS entry is used only for the status text. An empty cell
                         ' splits to one empty string, and Val of that shows as 0.
-                        strFile = Split(ITEMLST.Item(ITEMLST.ItemIndex, "ALL ITDS"), " ")
+                        strItds = Split(ITEMLST.Item(ITEMLST.ItemIndex, "ALL ITDS"), " ")
 
-                        dbITDref = Val(strFile(UBound(strFile)))
+                        dbITDref = Val(strItds(UBound(strItds)))
 
-                        frmMain.SetStatus("Starting stimulation: ITD " & dbITDref.ToString & " us; Target " & strTmpL1)
+                        frmMain.SetStatus("Starting stimulation: ITD " & dbITDref.ToString & " us; Target " & strSide)
                         szError = StartStimulation()
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         ' Enable response buttons - do not enable earlier
                         frmExp.EnableResponse(True)                  ' Enable response
 
                         szError = WaitForReady(2 * lTO, 0)
-                        If Len(szError) Then GoTo NoErr
+                        If Len(szError) Then GoTo ErrExit
 
                         ' Wait specified Timeout
                         If WaitHP(dEndTime, glPostStimVisu) Then GoTo Canceled
@@ -1694,19 +1695,19 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
 
                         'Wait again: get response
                         frmMain.SetStatus("Waiting for subject response...")
-                        itemno = -1
+                        iResponse = -1
 
                         Do
                             System.Windows.Forms.Application.DoEvents()
-                            frmExp.GetResponse(itemno)
-                        Loop Until (itemno >= 0 And itemno < glExpAFC(glExpType)) _
-                            Or itemno = FWintern.Response.rAbortCommand _
+                            frmExp.GetResponse(iResponse)
+                        Loop Until (iResponse >= 0 And iResponse < glExpAFC(glExpType)) _
+                            Or iResponse = FWintern.Response.rAbortCommand _
                             Or gblnCancel = True
 
                         frmExp.DisableResponse()
 
                         If gblnCancel = True Then GoTo Canceled
-                        If itemno = FWintern.Response.rAbortCommand Then GoTo Canceled
+                        If iResponse = FWintern.Response.rAbortCommand Then GoTo Canceled
 
                         iAFCcorrect = 0
 
@@ -1715,9 +1716,9 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
                         ITEMLST.ItemStatus(ITEMLST.ItemIndex) = clsItemList.Status.Processing
 
 
-                        ' An answer counts as correct when its index equals iur. Response index 0
+                        ' An answer counts as correct when its index equals iTarget. Response index 0
                         ' is "Links" and 1 is "Rechts", as set in OnLoad.
-                        If itemno = iur Then
+                        If iResponse = iTarget Then
                             frmExp.ShowNextScreen("Richtig", System.Drawing.Color.DarkGreen)
 
                             If Len(ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT")) = 0 Then
@@ -1731,10 +1732,10 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
                             strcorrect = Split(ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT"), " ")
 
                             'count the correct responses in a row, starting with the last one
-                            For itemno = -UBound(strcorrect) To LBound(strcorrect)
+                            For iResponse = -UBound(strcorrect) To LBound(strcorrect)
                                 ' Same backward walk as in type 0: trailing "1" entries are
-                                ' counted until the first "0". itemno is overwritten here as well.
-                                If Val(strcorrect(-itemno)) = CStr(1) Then
+                                ' counted until the first "0". iResponse is overwritten here as well.
+                                If Val(strcorrect(-iResponse)) = 1 Then
 
                                     iAFCcorrect = iAFCcorrect + 1
 
@@ -1743,14 +1744,14 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
                                     Exit For
 
                                 End If
-                            Next itemno
+                            Next iResponse
 
 
                             ' A zero remainder means the trailing run of correct answers is a
                             ' multiple of gUp. For example, with gUp 3, a run of 3 or 6 gives 0.
-                            lturnarounds = CInt(iAFCcorrect Mod gUp)
+                            lturnarounds = iAFCcorrect Mod gUp
 
-                            If lturnarounds = CLng(0) Then
+                            If lturnarounds = 0 Then
 
                                 ' At least gUp + 1 entries are required, so a run of correct
                                 ' answers from the first trial is not a turnaround.
@@ -1758,31 +1759,31 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
 
                                     ' Turnaround when the entry just before the run is a wrong
                                     ' answer. With gUp 2, "0 1 1" counts and "1 1 1" does not.
-                                    If CDbl(strcorrect(UBound(strcorrect) - gUp)) = CStr(0) Then
+                                    If CDbl(strcorrect(UBound(strcorrect) - gUp)) = 0 Then
                                         Console.WriteLine("TURNAROUND")
 
-                                        strFile = Split(ITEMLST.Item(ITEMLST.ItemIndex, "ALL ITDS"), " ")
+                                        strItds = Split(ITEMLST.Item(ITEMLST.ItemIndex, "ALL ITDS"), " ")
                                         strcorrect = Split(ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT"), " ")
 
                                         ' ALL ITDS is cut to one entry per CORRECT entry and
                                         ' written back. Its last entry is then the ITD of the
                                         ' trial just answered.
-                                        If UBound(strFile) > UBound(strcorrect) Then
+                                        If UBound(strItds) > UBound(strcorrect) Then
 
-                                            ReDim Preserve strFile(UBound(strcorrect))
+                                            ReDim Preserve strItds(UBound(strcorrect))
 
-                                            szError = strFile(0)
+                                            szError = strItds(0)
 
-                                            If UBound(strFile) > 0 Then
-                                                For i = 1 To UBound(strFile)
-                                                    szError = szError & " " & strFile(i)
+                                            If UBound(strItds) > 0 Then
+                                                For i = 1 To UBound(strItds)
+                                                    szError = szError & " " & strItds(i)
                                                 Next i
                                             End If
                                             ITEMLST.Item(ITEMLST.ItemIndex, "ALL ITDS") = szError
                                         End If
 
 
-                                        strAmpl = strFile(UBound(strFile))
+                                        strAmpl = strItds(UBound(strItds))
 
                                         ' the turnaround ITD is added to the list of turnarounds
                                         'if there's no turnaround yet, set the first one to the turnaround.
@@ -1811,7 +1812,7 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
 
                                             szError = Result.CalcThrStdForItemDA(ITEMLST.ItemIndex)
 
-                                            If Len(szError) Then GoTo NoErr
+                                            If Len(szError) Then GoTo ErrExit
 
                                             ITEMLST.ItemStatus(ITEMLST.ItemIndex) = clsItemList.Status.FinishedOK
 
@@ -1845,49 +1846,49 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
 
                             If Len(ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT")) = 0 Then
                                 'if there's no response yet, set the first response
-                                ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT") = CStr(0)
+                                ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT") = "0"
                             Else
                                 'otherwise, add it into the list.
-                                ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT") = ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT") & " " & CStr(0)
+                                ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT") = ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT") & " " & "0"
                             End If
 
                             strcorrect = Split(ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT"), " ")
 
                             If UBound(strcorrect) >= gUp Then
 
-                                corrreval = 0
+                                sCorrectSum = 0
 
                                 ' Sums the gUp answers before the current wrong one. A sum equal
                                 ' to gUp means a full run of correct answers just ended. With gUp
                                 ' 2, "1 1 0" gives 2 and is a turnaround; "0 1 0" gives 1 and is
                                 ' not.
                                 For i = 1 To gUp
-                                    corrreval = corrreval + Val(strcorrect(UBound(strcorrect) - i))
+                                    sCorrectSum = sCorrectSum + Val(strcorrect(UBound(strcorrect) - i))
                                 Next i
 
-                                If corrreval = gUp Then
+                                If sCorrectSum = gUp Then
 
                                     Console.WriteLine("TURNAROUND")
 
-                                    strFile = Split(ITEMLST.Item(ITEMLST.ItemIndex, "ALL ITDS"), " ")
+                                    strItds = Split(ITEMLST.Item(ITEMLST.ItemIndex, "ALL ITDS"), " ")
                                     strcorrect = Split(ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT"), " ")
 
-                                    If UBound(strFile) > UBound(strcorrect) Then
+                                    If UBound(strItds) > UBound(strcorrect) Then
 
-                                        ReDim Preserve strFile(UBound(strcorrect))
+                                        ReDim Preserve strItds(UBound(strcorrect))
 
-                                        szError = strFile(0)
+                                        szError = strItds(0)
 
-                                        If UBound(strFile) > 0 Then
-                                            For i = 1 To UBound(strFile)
-                                                szError = szError & " " & strFile(i)
+                                        If UBound(strItds) > 0 Then
+                                            For i = 1 To UBound(strItds)
+                                                szError = szError & " " & strItds(i)
                                             Next i
                                         End If
                                         ITEMLST.Item(ITEMLST.ItemIndex, "ALL ITDS") = szError
                                     End If
 
 
-                                    strAmpl = strFile(UBound(strFile))
+                                    strAmpl = strItds(UBound(strItds))
 
                                     ' the turnaround ITD is added to the list of turnarounds
                                     'if there's no turnaround yet, set the first one to the turnaround.
@@ -1908,7 +1909,7 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
 
                                         szError = Result.CalcThrStdForItemDA(ITEMLST.ItemIndex)
 
-                                        If Len(szError) Then GoTo NoErr
+                                        If Len(szError) Then GoTo ErrExit
 
                                     End If
 
@@ -1938,7 +1939,7 @@ ByPass:                 ' Items which can not be stimulated (due to wrong length
             ' answer is scored against CHANNEL and the item is then FinishedOK.
             Case 2, 3
 
-                strTmpL1 = ""
+                strSide = ""
 
                 Do
                     If gblnCancel = True Then GoTo Canceled
@@ -1957,20 +1958,20 @@ ByPass:                 ' Items which can not be stimulated (due to wrong length
                     'Set wait for subject status
                     frmMain.SetStatus("Waiting for subject...")
                     frmExp.EnableResponse(False)
-                    itemno = -1
+                    iResponse = -1
 
                     Do
                         System.Windows.Forms.Application.DoEvents()
-                        frmExp.GetResponse(itemno)
-                    Loop Until itemno = FWintern.Response.rResumeCommand _
-                        Or itemno = FWintern.Response.rAbortCommand _
-                        Or itemno = FWintern.Response.rRepeatCommand _
+                        frmExp.GetResponse(iResponse)
+                    Loop Until iResponse = FWintern.Response.rResumeCommand _
+                        Or iResponse = FWintern.Response.rAbortCommand _
+                        Or iResponse = FWintern.Response.rRepeatCommand _
                         Or FWintern.gblnCancel = True
 
                     frmExp.DisableResponse()
 
                     If gblnCancel = True Then GoTo Canceled
-                    If itemno = FWintern.Response.rAbortCommand Then GoTo Canceled
+                    If iResponse = FWintern.Response.rAbortCommand Then GoTo Canceled
 
 
                     frmExp.ShowStimScreen(256, 0)
@@ -1979,16 +1980,16 @@ ByPass:                 ' Items which can not be stimulated (due to wrong length
                     WaitHP(dEndTime, 0)
 
                     ' File necessary for item
-                    szError = Create.CreateStimSequence(ITEMLST.ItemIndex, szTmpL, szTmpR, szTmpDirL, szTmpDirR)
+                    szError = Create.CreateStimSequence(ITEMLST.ItemIndex, szTmpL, szTmpR, szRefL, szRefR)
                     ' Unlike types 0 and 1, "SkipItem" gets no special handling here; any error
                     ' text ends the run.
-                    If Len(szError) Then GoTo NoErr
+                    If Len(szError) Then GoTo ErrExit
 
                     lTO = gStimLength + (glOffsetL / 1000)
 
                     '--- Load reference stimulus
-                    szError = LoadStimulationFile(szTmpDirL, szTmpDirR, 0, 0)
-                    If Len(szError) Then GoTo NoErr
+                    szError = LoadStimulationFile(szRefL, szRefR, 0, 0)
+                    If Len(szError) Then GoTo ErrExit
 
                     frmMain.SetOutputStatus(0, fOutputStatus.osDismantling)
                     frmMain.SetOutputStatus(1, fOutputStatus.osDismantling)
@@ -2002,10 +2003,10 @@ ByPass:                 ' Items which can not be stimulated (due to wrong length
 
                     frmMain.SetStatus("Starting stimulation: Reference")
                     szError = StartStimulation()
-                    If Len(szError) Then GoTo NoErr
+                    If Len(szError) Then GoTo ErrExit
 
                     szError = WaitForReady(2 * lTO, 0)
-                    If Len(szError) Then GoTo NoErr
+                    If Len(szError) Then GoTo ErrExit
 
                     ' Wait specified Timeout
                     If WaitHP(dEndTime, 0) Then GoTo Canceled
@@ -2016,7 +2017,7 @@ ByPass:                 ' Items which can not be stimulated (due to wrong length
 
                     '--- Load target stimulus
                     szError = LoadStimulationFile(szTmpL, szTmpR, 0, 0)
-                    If Len(szError) Then GoTo NoErr
+                    If Len(szError) Then GoTo ErrExit
 
                     frmMain.SetOutputStatus(0, fOutputStatus.osDismantling)
                     frmMain.SetOutputStatus(1, fOutputStatus.osDismantling)
@@ -2031,13 +2032,13 @@ ByPass:                 ' Items which can not be stimulated (due to wrong length
                     If WaitHP(dEndTime, glPreStimVisu) Then GoTo Canceled
                     frmMain.SetStatus("Starting stimulation: Target")
                     szError = StartStimulation()
-                    If Len(szError) Then GoTo NoErr
+                    If Len(szError) Then GoTo ErrExit
 
                     ' Enable response buttons - do not enable earlier
                     frmExp.EnableResponse(True)                  ' Enable response
 
                     szError = WaitForReady(2 * lTO, 0)
-                    If Len(szError) Then GoTo NoErr
+                    If Len(szError) Then GoTo ErrExit
 
                     ' Wait specified Timeout
                     If WaitHP(dEndTime, glPostStimVisu) Then GoTo Canceled
@@ -2048,45 +2049,45 @@ ByPass:                 ' Items which can not be stimulated (due to wrong length
 
                     'Wait again: get response
                     frmMain.SetStatus("Waiting for subject response...")
-                    itemno = -1
+                    iResponse = -1
 
                     Do
                         System.Windows.Forms.Application.DoEvents()
-                        frmExp.GetResponse(itemno)
-                    Loop Until (itemno >= 0 And itemno < glExpAFC(glExpType)) _
-                        Or itemno = FWintern.Response.rAbortCommand _
+                        frmExp.GetResponse(iResponse)
+                    Loop Until (iResponse >= 0 And iResponse < glExpAFC(glExpType)) _
+                        Or iResponse = FWintern.Response.rAbortCommand _
                         Or gblnCancel = True
 
                     frmExp.DisableResponse()
 
                     If gblnCancel = True Then GoTo Canceled
-                    If itemno = FWintern.Response.rAbortCommand Then GoTo Canceled
+                    If iResponse = FWintern.Response.rAbortCommand Then GoTo Canceled
 
                     ' The raw response index is stored before scoring, so RESPONSE and CORRECT can
                     ' both be read from the list.
-                    ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSE") = TStr(itemno)
+                    ITEMLST.Item(ITEMLST.ItemIndex, "RESPONSE") = TStr(iResponse)
 
-                    iur = CInt(Val(ITEMLST.Item(ITEMLST.ItemIndex, "CHANNEL")))
+                    iTarget = CInt(Val(ITEMLST.Item(ITEMLST.ItemIndex, "CHANNEL")))
 
                     ' The status label is the opposite side of CHANNEL: channel 0 is reported as
                     ' target right and channel 1 as target left.
-                    If iur = 0 Then
-                        strTmpL1 = "right"
-                    ElseIf iur = 1 Then
-                        strTmpL1 = "left"
+                    If iTarget = 0 Then
+                        strSide = "right"
+                    ElseIf iTarget = 1 Then
+                        strSide = "left"
                     End If
 
-                    frmMain.SetStatus("** Target was " & strTmpL1 & ".")
+                    frmMain.SetStatus("** Target was " & strSide & ".")
 
                     ' A response equal to CHANNEL is scored 0 and any other response 1. For
                     ' example, with channel 0, response 1 ("Rechts") is correct.
-                    If itemno = iur Then
-                        ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT") = CStr(0)
+                    If iResponse = iTarget Then
+                        ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT") = "0"
                         frmExp.ShowNextScreen("Nicht Richtig", System.Drawing.Color.Red)
                         frmMain.SetStatus("** Item: " & TStr(ITEMLST.ItemIndex + 1) & " Wrong!")
 
-                    ElseIf itemno <> iur Then
-                        ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT") = CStr(1)
+                    ElseIf iResponse <> iTarget Then
+                        ITEMLST.Item(ITEMLST.ItemIndex, "CORRECT") = "1"
                         frmExp.ShowNextScreen("Richtig", System.Drawing.Color.DarkGreen)
                         frmMain.SetStatus("** Item: " & TStr(ITEMLST.ItemIndex + 1) & " Correct!")
 
@@ -2110,7 +2111,7 @@ Canceled:
         szError = "Experiment canceled."
         GoTo Finish
 
-NoErr:
+ErrExit:
         ' Any error, including a settings check that fails before the first trial, marks the item
         ' at the current ItemIndex as FinishedError.
         FWintern.ItemList.ItemStatus(FWintern.ItemList.ItemIndex) = clsItemList.Status.FinishedError
