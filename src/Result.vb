@@ -120,7 +120,6 @@ Module Result
         Dim sIdxList() As Result.Item
         Dim lFound As Integer
         Dim lNI As Integer
-        Dim lNr As Integer
         Dim lIdx As Integer
         Dim i As Integer
         Dim sStd As Double
@@ -277,7 +276,6 @@ Module Result
         Dim sIdxList() As Result.Item
         Dim lFound As Integer
         Dim lNI As Integer
-        Dim lNr As Integer
         Dim lIdx As Integer
         Dim i As Integer
 
@@ -409,10 +407,10 @@ Module Result
     ''' Exchange sort in place, ascending by sPulseRem, then szAmps, then sITD. szAmps is compared
     ''' as a string, so "[10 5]" sorts before "[9 5]". Cost is quadratic in the number of groups.
     ''' </summary>
-    Private Function SortArray(ByRef ItemArr() As Result.Item)
+    Private Sub SortArray(ByRef ItemArr() As Result.Item)
         ' simple bubblesort algo
 
-        Dim tItem(0) As Result.Item
+        Dim tItem As Result.Item
         Dim i As Integer
         Dim j As Integer
 
@@ -422,24 +420,24 @@ Module Result
                 If ItemArr(i).sPulseRem = ItemArr(j).sPulseRem Then
                     If ItemArr(i).szAmps = ItemArr(j).szAmps Then
                         If ItemArr(i).sITD > ItemArr(j).sITD Then
-                            tItem(0) = ItemArr(i)
+                            tItem = ItemArr(i)
                             ItemArr(i) = ItemArr(j)
-                            ItemArr(j) = tItem(0)
+                            ItemArr(j) = tItem
                         End If
                     ElseIf ItemArr(i).szAmps > ItemArr(j).szAmps Then
-                        tItem(0) = ItemArr(i)
+                        tItem = ItemArr(i)
                         ItemArr(i) = ItemArr(j)
-                        ItemArr(j) = tItem(0)
+                        ItemArr(j) = tItem
                     End If
                 ElseIf ItemArr(i).sPulseRem > ItemArr(j).sPulseRem Then
-                    tItem(0) = ItemArr(i)
+                    tItem = ItemArr(i)
                     ItemArr(i) = ItemArr(j)
-                    ItemArr(j) = tItem(0)
+                    ItemArr(j) = tItem
                 End If
             Next
         Next
 
-    End Function
+    End Sub
 
 
     ''' <summary>
@@ -666,7 +664,6 @@ Module Result
         ' init result
         Dim sIntList As String
         Dim sReplyList As String
-        Dim sDecRule As String
         Dim sTurns As String
         Dim sPostFix As String = ""
 
@@ -884,7 +881,6 @@ CalcErrExit:
         Dim lIdx As Integer
         Dim i As Integer
         Dim Thr As String()
-        Dim lCount As Integer
 
         ' init the frmResult table
         Dim Frm As New frmResult()
@@ -1024,7 +1020,7 @@ CalcErrExit:
                 .Item(lIdx, "Pulse Removal") = TStr(Result(lIdx).sPulseRem) 'PULSE_REM
 
                 ' set data columns
-                If CDbl(TStr(Result(lIdx).lNr)) = 0 Then
+                If Result(lIdx).lNr = 0 Then
                     .Item(lIdx, "Mean L") = vbNullString 'instead of "0"
                     .Item(lIdx, "Std L") = vbNullString
                     .Item(lIdx, "Mean R") = vbNullString
@@ -1074,9 +1070,7 @@ Cancel:
         Dim lNR As Integer
         Dim lIdx As Integer
         Dim i As Integer
-        Dim sStr As String
         Dim Thr As String()
-        Dim lCount As Integer
 
         ' init the frmResult table
         Dim Frm As New frmResult()
@@ -1215,7 +1209,7 @@ Cancel:
                 .Item(lIdx, "Dec. Rule") = TStr(Result(lIdx).lDecRule) 'decrule
                 
                 ' set data columns
-                If CDbl(TStr(Result(lIdx).lNr)) = 0 Then
+                If Result(lIdx).lNr = 0 Then
                     .Item(lIdx, "Mean L") = vbNullString 'instead of "0"
                     .Item(lIdx, "Std L") = vbNullString
                     .Item(lIdx, "Mean R") = vbNullString
@@ -1264,8 +1258,6 @@ Cancel:
         Dim i As Integer
         Dim j As Integer
         Dim sPR As String
-        Dim vr As Object
-        Dim blnIsIn As Boolean
 
         Dim vPR() As String 'list of pulseremovals
 
