@@ -30,7 +30,7 @@ Module Create
 				' with a prefix added.
 				If Len(CreateStimulus) Then GoTo canceled
 				frmMain.SetStatus("Stimulus for the left ear.")
-				frmMain.SetOutputStatus(lCh, 1)
+				frmMain.SetOutputStatus(lCh, fOutputStatus.osCreating)
 				Dim lTmp As Integer = 0
 				'Calculate TimeBase-PulsePeriod
 				Dim tmpElectrode As New clsSTIMULUS
@@ -62,7 +62,7 @@ Module Create
 				'create the stimulus
 				CreateStimulus = AssembleStimulus(gblnShowStimulus)
 				If Len(CreateStimulus) Then GoTo canceled
-				frmMain.SetOutputStatus(0, 0)
+				frmMain.SetOutputStatus(0, fOutputStatus.osIdle)
 				' The stimulus file name held after assembly is passed back to the caller through
 				' ByRef.
 				szStimName = gstLeft.szStimFile
@@ -76,7 +76,7 @@ Module Create
 				CreateStimulus = NewStimulus(gstRight)
 				If Len(CreateStimulus) Then GoTo canceled
 				frmMain.SetStatus("Stimulus for the right ear.")
-				frmMain.SetOutputStatus(lCh, 1)
+				frmMain.SetOutputStatus(lCh, fOutputStatus.osCreating)
 				Dim lTmp As Integer = 0
 				'Calculate TimeBase-PulsePeriod
 				Dim tmpelectrodeR As New clsSTIMULUS
@@ -105,7 +105,7 @@ Module Create
 				'create the stimulus
 				CreateStimulus = AssembleStimulus(gblnShowStimulus)
 				If Len(CreateStimulus) Then GoTo canceled
-				frmMain.SetOutputStatus(0, 0)
+				frmMain.SetOutputStatus(0, fOutputStatus.osIdle)
 				szStimName = gstRight.szStimFile
 				CloseStimulus()
 		End Select

@@ -1172,8 +1172,8 @@ Finish:
                     ' Wait specified Timeout
                     If WaitHP(dEndTime, glPostStimVisu) Then GoTo Canceled
 
-                    frmMain.SetOutputStatus(0, 0)
-                    frmMain.SetOutputStatus(1, 0)
+                    frmMain.SetOutputStatus(0, fOutputStatus.osIdle)
+                    frmMain.SetOutputStatus(1, fOutputStatus.osIdle)
 
                     'Wait: no visuals
                     frmExp.ShowStimScreen(256, 0)
@@ -1686,8 +1686,8 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
                         ' Wait specified Timeout
                         If WaitHP(dEndTime, glPostStimVisu) Then GoTo Canceled
 
-                        frmMain.SetOutputStatus(0, 0)
-                        frmMain.SetOutputStatus(1, 0)
+                        frmMain.SetOutputStatus(0, fOutputStatus.osIdle)
+                        frmMain.SetOutputStatus(1, fOutputStatus.osIdle)
 
                         'Wait: no visuals
                         frmExp.ShowStimScreen(256, 0)

@@ -1,8 +1,8 @@
 Option Explicit On
 
 ''' <summary>
-''' State of an output channel as the main window shows it: 0 idle, 1 a stimulus is being created,
-''' osDismantling a stimulus is loaded for output.
+''' State of an output channel as the main window shows it: idle, a stimulus being created, or
+''' (osDismantling) a stimulus loaded for output.
 ''' </summary>
 Public Enum fOutputStatus
     osIdle = 0

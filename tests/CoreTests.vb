@@ -1,7 +1,7 @@
 Option Explicit On
 
 ''' <summary>
-''' The start, the item list, the settings callbacks and the CSV parser (issue #2).
+''' The start, the item list, the settings callbacks and the CSV parser.
 ''' </summary>
 Public Class CoreTests
 

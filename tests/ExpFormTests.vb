@@ -1,7 +1,7 @@
 Option Explicit On
 
 ''' <summary>
-''' The response form frmExp (issue #4): its answers, its refusals, and an experiment answered
+''' The response form frmExp: its answers, its refusals, and an experiment answered
 ''' through it.
 ''' </summary>
 Public Class ExpFormTests

@@ -1,7 +1,7 @@
 Option Explicit On
 
 ''' <summary>
-''' The main window's menu commands (issue #3).
+''' The main window's menu commands.
 ''' </summary>
 Public Class MainFormTests
 

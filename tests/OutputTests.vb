@@ -1,8 +1,8 @@
 Option Explicit On
 
 ''' <summary>
-''' Stimulus files, the output device and MATLAB through their stand-ins (issue #6), and the
-''' staircase plot of the results (issue #7).
+''' Stimulus files, the output device and MATLAB through their stand-ins, and the
+''' staircase plot of the results.
 ''' </summary>
 Public Class OutputTests
 

@@ -2,7 +2,6 @@ Option Explicit On
 
 ''' <summary>
 ''' The Results menu (Result.Execute), the result tables, the loudness-model form and clsLoudSca
-''' (issue #7).
 ''' </summary>
 Public Class ResultTests
     Private Shared lFile As Integer

@@ -1,7 +1,7 @@
 Option Explicit On
 
 ''' <summary>
-''' The settings dialog (issue #5), opened without a modal loop through its default instance.
+''' The settings dialog, opened without a modal loop through its default instance.
 ''' </summary>
 Public Class SettingsFormTests
 

@@ -17,13 +17,13 @@ Public Class Ui
     Public Shared Tick As Action
 
     Shared Sub New()
-        Dim t As New Thread(AddressOf Loop_)
+        Dim t As New Thread(AddressOf RunQueue)
         t.IsBackground = True
         t.SetApartmentState(ApartmentState.STA)
         t.Start()
     End Sub
 
-    Private Shared Sub Loop_()
+    Private Shared Sub RunQueue()
         ' an exception in an event handler fails the test instead of opening a dialog
         Application.SetUnhandledExceptionMode(UnhandledExceptionMode.ThrowException)
         For Each a As Action In mQueue.GetConsumingEnumerable()
