@@ -864,7 +864,7 @@ Finish:
         Dim ITEMLST As clsItemList = FWintern.ItemList
         Dim ie As Int32
         Dim iAFCcorrect As Integer
-        Dim lturnarounds As Int64
+        Dim lRunPos As Int64
         Dim sCorrectSum As Single
         Dim strturnarnd() As String
         Dim strcorrect() As String
@@ -1252,12 +1252,12 @@ Finish:
 
                         ' The result is zero whenever the run length is a multiple of gUp. For
                         ' example, with gUp 2, runs of 2 and 4 give 0 and a run of 3 gives 1.
-                        lturnarounds = iAFCcorrect Mod gUp
+                        lRunPos = iAFCcorrect Mod gUp
 
-                        If lturnarounds = 0 Then
+                        If lRunPos = 0 Then
 
                             ' After a full run this value is used only in the status text below.
-                            lturnarounds = gUp
+                            lRunPos = gUp
 
                             ' At least gUp + 1 responses are needed, so a run that starts at the
                             ' very first trial never counts as a turnaround.
@@ -1318,7 +1318,7 @@ Finish:
 
                                     frmMain.SetStatus("** Item: " & TStr(ITEMLST.ItemIndex + 1) & _
                                                       " Correct! #" & _
-                                                      TStr(lturnarounds) & _
+                                                      TStr(lRunPos) & _
                                                       "/" & TStr(gUp) & _
                                                       "; Number of Turnarounds: " & _
                                                       TStr(UBound(strturnarnd) + 1) & "/" & TStr(gNta))
@@ -1342,14 +1342,14 @@ Finish:
 
                                     frmMain.SetStatus("** Item: " & TStr(ITEMLST.ItemIndex + 1) & _
                                                       " Correct! #" & _
-                                                      TStr(lturnarounds) & _
+                                                      TStr(lRunPos) & _
                                                       "/" & TStr(gUp))
                                 End If
 
                             Else
                                 frmMain.SetStatus("** Item: " & TStr(ITEMLST.ItemIndex + 1) & _
                                                   " Correct! #" & _
-                                                  TStr(lturnarounds) & _
+                                                  TStr(lRunPos) & _
                                                   "/" & TStr(gUp))
                             End If
 
@@ -1357,7 +1357,7 @@ Finish:
 
                             frmMain.SetStatus("** Item: " & TStr(ITEMLST.ItemIndex + 1) & _
                                               " Correct! #" & _
-                                              TStr(lturnarounds) & _
+                                              TStr(lRunPos) & _
                                               "/" & TStr(gUp))
 
                         End If
@@ -1749,9 +1749,9 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
 
                             ' A zero remainder means the trailing run of correct answers is a
                             ' multiple of gUp. For example, with gUp 3, a run of 3 or 6 gives 0.
-                            lturnarounds = iAFCcorrect Mod gUp
+                            lRunPos = iAFCcorrect Mod gUp
 
-                            If lturnarounds = 0 Then
+                            If lRunPos = 0 Then
 
                                 ' At least gUp + 1 entries are required, so a run of correct
                                 ' answers from the first trial is not a turnaround.
@@ -1836,7 +1836,7 @@ PreventStim:        ' Items which can not be stimulated (due to wrong length) ar
 
                                 frmMain.SetStatus("** Item: " & TStr(ITEMLST.ItemIndex + 1) & _
                                                   " Correct! #" & _
-                                                  TStr(lturnarounds) & _
+                                                  TStr(lRunPos) & _
                                                   "/" & TStr(gUp))
 
                             End If
